@@ -453,13 +453,13 @@ Partial Public Class clsBlock
         l = layer
         Select Case layer
             Case DXF_Layers.piece_boundary
-                l = DXF_Layers.piece_boundary_validation_curves
+                l = DXF_Layers.piece_boundary_quality_validation_curves
             Case DXF_Layers.internal_lines
-                l = DXF_Layers.internal_lines_validation_curves
+                l = DXF_Layers.internal_lines_quality_validation_curves
             Case DXF_Layers.internal_cutouts
-                l = DXF_Layers.internal_cutouts_validation_curves
+                l = DXF_Layers.internal_cutouts_quality_validation_curves
             Case DXF_Layers.sew_lines
-                l = DXF_Layers.sew_lines_validation_curves
+                l = DXF_Layers.sew_lines_quality_validation_curves
         End Select
 
         For Each p As clsPolyline In m_polylines
@@ -600,7 +600,7 @@ Partial Public Class clsBlock
             'linee del grana
             Dim grainLine As PZO_Line
 
-            line = GetLayerFirstLine(DXF_Layers.grain_lines)
+            line = GetLayerFirstLine(DXF_Layers.grain_line)
 
             If line Is Nothing Then line = CreateArbitraryXReferenceLine()
 
@@ -631,7 +631,7 @@ Partial Public Class clsBlock
             sa = Nothing
 
             Dim att As PZO_Attributes
-            line = GetLayerFirstLine(DXF_Layers.mirror_lines)
+            line = GetLayerFirstLine(DXF_Layers.mirror_line)
             ' 9 without a mirror line, 10 with one.
             att.flags = IIf(line Is Nothing, 9, 10)
             r = GetBufferPointerFromStructure(att)
@@ -840,7 +840,7 @@ Partial Public Class clsBlock
             Dim marker As PZO_Markers
 
             Dim markersLayers(0) As Integer
-            markersLayers(0) = DXF_Layers.drill_hole
+            markersLayers(0) = DXF_Layers.drill_holes
 
             nodes = GetLayerPoints(markersLayers)
             If Not nodes Is Nothing Then
@@ -1151,7 +1151,7 @@ Partial Public Class clsBlock
             Dim textBlocksItems As clsText()
 
             textBlocksLayers(0) = DXF_Layers.annotation_text
-            textBlocksLayers(1) = DXF_Layers.horizontal_labels
+            textBlocksLayers(1) = DXF_Layers.annotation_text_
             textBlocksItems = GetLayersTextBlocks(textBlocksLayers)
             If Not textBlocksItems Is Nothing Then
                 textBlocks.numero = textBlocksItems.GetUpperBound(0) + 1

@@ -697,6 +697,13 @@ Module modMain
     End Function
 
     ''' <summary>
+    ''' True when array holds value, as its element type compares for equality.
+    ''' </summary>
+    Friend Function ArrayContains(Of T)(ByVal array As T(), ByVal value As T) As Boolean
+        Return System.Array.IndexOf(array, value) >= 0
+    End Function
+
+    ''' <summary>
     ''' Later duplicates get a running number, compared case-insensitively. "Front", "Front",
     ''' "Front" becomes "Front", "Front1", "Front2". Renamed names are compared again, so "Front",
     ''' "Front", "Front1" ends as "Front", "Front1", "Front11".

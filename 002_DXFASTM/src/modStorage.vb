@@ -13,12 +13,12 @@ Module modStorage
 
     <DllImport("ole32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Function StgCreateDocfile(<MarshalAs(UnmanagedType.LPWStr)> ByVal pwcsName As String, ByVal grfMode As Integer, _
-                                        ByVal reserved As Integer, ByRef ppstgOpen As IStorage) As Integer
+                                        ByVal reserved As Integer, <Out()> ByRef ppstgOpen As IStorage) As Integer
     End Function
 
     <DllImport("ole32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Function StgOpenStorage(<MarshalAs(UnmanagedType.LPWStr)> ByVal pwcsName As String, ByVal pstgPriority As Integer, _
-                                        ByVal grfMode As Integer, ByVal snbExclude As Integer, ByVal reserved As Integer, ByRef ppstgOpen As IStorage) As Integer
+                                        ByVal grfMode As Integer, ByVal snbExclude As Integer, ByVal reserved As Integer, <Out()> ByRef ppstgOpen As IStorage) As Integer
     End Function
 
     <DllImport("ole32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
@@ -148,7 +148,7 @@ Module modStorage
         Dim buffer As Byte()
         Dim error_msg As String
 
-        statstg2 = New STATSTG
+        statstg2 = New DocFileTypeLib.STATSTG
         buffer = Nothing
 
         error_msg = GetLocalizedResourceString("msg0036") & fileName & vbCrLf
@@ -183,7 +183,7 @@ Module modStorage
             ReDim buffer(Marshal.SizeOf(statstg2) - 1)
             Marshal.Copy(pstatstg2, buffer, 0, Marshal.SizeOf(statstg2))
 
-            statstg2 = CType(BuildStructureFromBufferPointer(buffer, statstg2.GetType()), STATSTG)
+            statstg2 = CType(BuildStructureFromBufferPointer(buffer, statstg2.GetType()), DocFileTypeLib.STATSTG)
 
             Marshal.FreeHGlobal(pstatstg2)
 
