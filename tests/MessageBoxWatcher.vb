@@ -5,7 +5,8 @@ Imports System.Windows.Forms
 ''' Answers the message boxes that the code under test shows on this thread, so that no test waits
 ''' for a person: a Windows Forms timer, which the message box's own modal loop keeps running,
 ''' records each box's text and the labels of the other forms open behind it, then presses the
-''' button Answer names (Yes and OK are the box's accept button, No its cancel button).
+''' button Answer names (Yes and OK are the box's accept button, No its cancel button, or OK
+''' where it has none).
 ''' </summary>
 Friend Class MessageBoxWatcher
     Implements IDisposable
@@ -29,7 +30,7 @@ Friend Class MessageBoxWatcher
             For Each other As Form In forms
                 If other IsNot box Then FormsBehind.Add(other.Name & ": " & String.Join(" | ", other.Controls.Cast(Of Control)().Select(Function(c) c.Text)))
             Next
-            Dim button As IButtonControl = If(Answer = DialogResult.No, box.CancelButton, box.AcceptButton)
+            Dim button As IButtonControl = If(Answer = DialogResult.No AndAlso box.CancelButton IsNot Nothing, box.CancelButton, box.AcceptButton)
             button.PerformClick()
         Next
     End Sub

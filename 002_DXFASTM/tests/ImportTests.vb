@@ -1,0 +1,95 @@
+Imports DXF_ASTM
+
+''' <summary>
+''' The import job: DXF blocks of the base size become .pzo pieces, read back as the program reads
+''' them (clsPZO.ReadFile).
+''' </summary>
+Public Class ImportTests
+
+    Friend Shared Function ImportCommand(ByVal folder As String, ByVal dxf As String, ByVal ParamArray extra As String()) As String
+        Return CommandFile(folder, {"<Action>Import</Action><FileName>" & dxf & "</FileName><DestinationPath>" & folder & "</DestinationPath><StartID>100</StartID>"}.Concat(extra).ToArray())
+    End Function
+
+    Friend Shared Function ReadPiece(ByVal fileName As String) As clsPZO
+        Dim piece As New clsPZO
+        Using watcher As New MessageBoxWatcher
+            Assert.True(piece.ReadFile(fileName))
+            Assert.Empty(watcher.Messages)
+        End Using
+        Return piece
+    End Function
+
+    Private Shared Function Points(ByVal nodes As PZO_Nodes) As String()
+        Return nodes.attributi_nodi.Select(Function(n) n.p.x & "," & n.p.y & " #" & n.regola).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ImportWritesEachBaseSizePieceWithItsGrading()
+        Dim folder As String = NewWorkFolder()
+
+        Dim result = RunDxfAstm("Yes", ImportCommand(folder, Path.Combine(folder, "pieces.dxf")))
+
+        Assert.Empty(result.Messages)
+        ' Blocks 1 (FRONT, M) and 3 (BACK, M); block 2 is size S and is left out.
+        Assert.Equal({"100.pzo", "101.pzo"}, Directory.GetFiles(folder, "*.pzo").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Dim front As clsPZO = ReadPiece(Path.Combine(folder, "100.pzo"))
+        Assert.Equal({"0,0 #2", "200,0 #1", "200,100 #1", "0,100 #2"}, Points(front.GetNodes()))
+        Assert.Equal({"0,0 #2", "150,0 #1", "150,80 #1", "0,80 #2"}, Points(ReadPiece(Path.Combine(folder, "101.pzo")).GetNodes()))
+
+        Dim notch As PZO_AttributiTacca = front.GetNotchAtPoint(1, -1)
+        Assert.Equal({2.0!, 6.0!, 2.0!}, {CSng(notch.tipo), notch.H, notch.B})
+        Dim marker As PZO_AttributiPunto = front.GetMarkers().attributi_punti.Single()
+        Assert.Equal({50.0!, 50.0!, 1, 2}, {marker.p.x, marker.p.y, marker.regola, marker.dimension})
+        Assert.Equal("CUT 2", front.GetTextBlocks().attributi_etichette.Single().testo)
+        Assert.Equal({100.0!, 10.0!, 100.0!, 90.0!}, {front.GetGrainLine().p1.x, front.GetGrainLine().p1.y, front.GetGrainLine().p2.x, front.GetGrainLine().p2.y})
+
+        ' Sizes S;M;L with base M; rule 1 steps 5,2 from S to M and from M to L (rules.rul).
+        Dim baseIndex As Integer
+        Assert.Equal({New PointF(5, 2), New PointF(5, 2), New PointF(0, 0)}, front.GetRuleVectors(1, baseIndex))
+        Assert.Equal(1, baseIndex)
+        Assert.Equal({New PointF(1, 0), New PointF(3, 1), New PointF(0, 0)}, front.GetRuleVectors(2, baseIndex))
+    End Sub
+
+    <Fact>
+    Public Sub RuleTableWhoseSampleSizeDiffersFromTheDxfStopsTheImport()
+        Dim folder As String = NewWorkFolder()
+        File.WriteAllText(Path.Combine(folder, "rules.rul"), File.ReadAllText(Path.Combine(folder, "rules.rul")).Replace("SAMPLE SIZE: M", "SAMPLE SIZE: L"))
+
+        Dim result = RunDxfAstm("Yes", ImportCommand(folder, Path.Combine(folder, "pieces.dxf")))
+
+        Assert.Equal(Text("msg0015") & vbCrLf & Text("msg0011"), result.Messages.Single().Split({Text("msg0006")}, StringSplitOptions.None)(0))
+        Assert.Empty(Directory.GetFiles(folder, "*.pzo"))
+    End Sub
+
+    <Fact>
+    Public Sub SampleSizeMissingFromTheCommandSizesStopsTheImport()
+        Dim folder As String = NewWorkFolder()
+        Dim dxf As String = Path.Combine(folder, "unruled.dxf")
+        File.WriteAllText(dxf, File.ReadAllText(Path.Combine(folder, "pieces.dxf")).Replace("Grade Rule Table: rules", "Grade Rule Table: none"))
+
+        Dim result = RunDxfAstm("Yes", ImportCommand(folder, dxf, "<Sizes>S;L;</Sizes>"))
+
+        Assert.Equal(Text("msg0015") & vbCrLf & Text("msg0012"), result.Messages.Single().Split({Text("msg0006")}, StringSplitOptions.None)(0))
+        Assert.Empty(Directory.GetFiles(folder, "*.pzo"))
+    End Sub
+
+    <Theory>
+    <InlineData("Yes")>
+    <InlineData("No")>
+    Public Sub DxfWithoutSampleSizeAsksForTheSizeOfItsFirstBlock(ByVal answer As String)
+        Dim folder As String = NewWorkFolder()
+        Dim dxf As String = Path.Combine(folder, "unsized.dxf")
+        File.WriteAllText(dxf, File.ReadAllText(Path.Combine(folder, "pieces.dxf")).Replace("Sample Size: M", "Sample: none"))
+
+        Dim result = RunDxfAstm(answer, ImportCommand(folder, dxf))
+
+        Assert.Equal(Text("msg0007") & vbCrLf & Text("msg0008") & "M)?", result.Messages(0))
+        If answer = "Yes" Then
+            Assert.Single(result.Messages)
+            Assert.Equal(2, Directory.GetFiles(folder, "*.pzo").Length)
+        Else
+            Assert.StartsWith(Text("msg0015") & vbCrLf & Text("msg0009"), result.Messages(1))
+            Assert.Empty(Directory.GetFiles(folder, "*.pzo"))
+        End If
+    End Sub
+End Class
