@@ -33,15 +33,15 @@ Public Class ImportTests
         ' Blocks 1 (FRONT, M) and 3 (BACK, M); block 2 is size S and is left out.
         Assert.Equal({"100.pzo", "101.pzo"}, Directory.GetFiles(folder, "*.pzo").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Dim front As clsPZO = ReadPiece(Path.Combine(folder, "100.pzo"))
-        Assert.Equal({"0,0 #2", "200,0 #1", "200,100 #1", "0,100 #2"}, Points(front.GetNodes()))
-        Assert.Equal({"0,0 #2", "150,0 #1", "150,80 #1", "0,80 #2"}, Points(ReadPiece(Path.Combine(folder, "101.pzo")).GetNodes()))
+        Assert.Equal({"10,10 #2", "210,10 #1", "210,110 #1", "10,110 #2"}, Points(front.GetNodes()))
+        Assert.Equal({"10,10 #2", "160,10 #1", "160,90 #1", "10,90 #2"}, Points(ReadPiece(Path.Combine(folder, "101.pzo")).GetNodes()))
 
         Dim notch As PZO_AttributiTacca = front.GetNotchAtPoint(1, -1)
         Assert.Equal({2.0!, 6.0!, 2.0!}, {CSng(notch.tipo), notch.H, notch.B})
         Dim marker As PZO_AttributiPunto = front.GetMarkers().attributi_punti.Single()
-        Assert.Equal({50.0!, 50.0!, 1, 2}, {marker.p.x, marker.p.y, marker.regola, marker.dimension})
+        Assert.Equal({60.0!, 60.0!, 1, 2}, {marker.p.x, marker.p.y, marker.regola, marker.dimension})
         Assert.Equal("CUT 2", front.GetTextBlocks().attributi_etichette.Single().testo)
-        Assert.Equal({100.0!, 10.0!, 100.0!, 90.0!}, {front.GetGrainLine().p1.x, front.GetGrainLine().p1.y, front.GetGrainLine().p2.x, front.GetGrainLine().p2.y})
+        Assert.Equal({110.0!, 20.0!, 110.0!, 100.0!}, {front.GetGrainLine().p1.x, front.GetGrainLine().p1.y, front.GetGrainLine().p2.x, front.GetGrainLine().p2.y})
 
         ' Sizes S;M;L with base M; rule 1 steps 5,2 from S to M and from M to L (rules.rul).
         Dim baseIndex As Integer
