@@ -129,6 +129,12 @@ namespace VECTVISLib
         [DispId(14)]
         public virtual extern int CaricaFileEx([MarshalAs(UnmanagedType.BStr)] string nomeFile, double scalx, double scaly);
         #endregion
+
+        public virtual extern event _DVectVisEvents_PuntoEventHandler Punto;
+
+        public virtual extern event _DVectVisEvents_DimensioniEventHandler Dimensioni;
+
+        public virtual extern event _DVectVisEvents_nomeFileEventHandler nomeFile;
     }
 
 }

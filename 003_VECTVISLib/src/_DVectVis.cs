@@ -88,6 +88,31 @@ namespace VECTVISLib
     }
 
     /// <summary>
+    /// The coclass interface: the control's methods and its events, created as VectVisClass.
+    /// </summary>
+    [ComImport]
+    [Guid("2138DD2E-10D5-4656-A705-6361BD0791EE")]
+    [CoClass(typeof(VectVisClass))]
+    public interface VectVis : _DVectVis, _DVectVisEvents_Event
+    {
+    }
+
+    /// <summary>
+    /// The control's events as .NET events; the runtime hands each add and remove to
+    /// _DVectVisEvents_EventProvider, which advises one sink per handler on the control's
+    /// connection point.
+    /// </summary>
+    [ComEventInterface(typeof(_DVectVisEvents), typeof(_DVectVisEvents_EventProvider))]
+    [TypeLibType(TypeLibTypeFlags.FHidden)]
+    [ComVisible(false)]
+    public interface _DVectVisEvents_Event
+    {
+        event _DVectVisEvents_PuntoEventHandler Punto;
+        event _DVectVisEvents_DimensioniEventHandler Dimensioni;
+        event _DVectVisEvents_nomeFileEventHandler nomeFile;
+    }
+
+    /// <summary>
     /// ComVisible(false) keeps these delegates out of any exported type library. They exist only
     /// for the managed side of event subscription.
     /// </summary>
