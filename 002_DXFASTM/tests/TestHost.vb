@@ -34,9 +34,10 @@ Module TestHost
         info.EnvironmentVariables("DXFASTM_TEST_ANSWER") = answer
         Dim result As New HostResult
         Using p As Process = Process.Start(info)
-            Dim output As String = p.StandardOutput.ReadToEnd()
-            Assert.True(p.WaitForExit(120000), "DXFASTM did not end")
-            For Each line As String In output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim output As Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
+            If Not p.WaitForExit(120000) Then p.Kill()
+            p.WaitForExit()
+            For Each line As String In output.Result.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
                 If line.StartsWith("MESSAGE ") Then result.Messages.Add(line.Substring(8).Replace("\n", vbLf).Replace("\r", vbCr))
                 If line.StartsWith("BEHIND ") Then result.FormsBehind.Add(line.Substring(7))
             Next

@@ -305,7 +305,7 @@ Public Class frmMain
                 Dim aryFi As IO.FileInfo() = di.GetFiles
                 Dim fi As IO.FileInfo
                 For Each fi In aryFi
-                    g_vNomeFile = AddBackSlash(g_vSpoolInputValue) & fi.ToString
+                    g_vNomeFile = AddBackSlash(g_vSpoolInputValue) & fi.Name
                     Time.Enabled = True
                 Next
                 Exit While

@@ -1,0 +1,141 @@
+Imports MarkSpooling
+
+''' <summary>
+''' MarkSpooling as its user runs it: started through its application framework, with the settings
+''' in MarkSpooling.ini beside it pointing at this test's folders.
+''' </summary>
+Public Class SpoolingTests
+
+    Private ReadOnly Input As String = Path.Combine(Path.GetTempPath(), "spool-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Output As String = Input & "-out"
+
+    Private Sub WriteSettings(Optional ByVal addExtension As String = "False")
+        File.WriteAllLines(Path.Combine(Application.StartupPath, "MarkSpooling.ini"),
+                           {"SpoolInput=" & Input, "SpoolOutput=" & Output, "AutoDelete=False", "Timer=100", "Extension=plt", "AddExtension=" & addExtension, "Filter=*.iso"})
+    End Sub
+
+    Private Shared Sub RunProgram(ByVal action As Action(Of frmMain))
+        HostedTest.RunProgram(MarkSpooling.My.MyProject.Application, MarkSpooling.My.MyProject.Forms.frmMain, action)
+    End Sub
+
+    <Fact>
+    Public Sub StartLoadsTheSettingsWatchesTheInputFolderAndOffersToEmptyIt()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings()
+        Directory.CreateDirectory(Input)
+        File.WriteAllText(Path.Combine(Input, "left.iso"), "x")
+
+        Using watcher As New MessageBoxWatcher(DialogResult.Yes)
+            RunProgram(Sub(form)
+                           Assert.Equal({Input, Output, "100", "plt"}, {form.txtSpoolIn.Text, form.txtSpoolOUT.Text, form.txtTimer2.Text, form.txtEstenzione.Text})
+                           Assert.Equal({False, False}, {form.ckAutoDel.Checked, form.ckAddValue.Checked})
+                           Assert.Equal({Input, "*.iso"}, {form.FSW.Path, form.FSW.Filter})
+                           Assert.True(form.FSW.EnableRaisingEvents)
+                           Assert.True(form.Timer1.Enabled)
+                           Assert.False(form.ShowInTaskbar)
+                           Assert.True(form.NotifyIcon1.Visible)
+                       End Sub)
+
+            Assert.Equal({"Eliminare i file presenti nella cartella di spooling?"}, watcher.Messages)
+            Assert.Empty(Directory.GetFiles(Input))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A file dropped in the input folder is recorded, its leftover destination removed, and Mark.exe
+    ''' started: under Mono that launch fails (it looks up the quoted name) and ends in its message.
+    ''' </summary>
+    Private Sub SpoolJob(ByVal addExtension As String, ByVal destination As String)
+        WriteSettings(addExtension)
+        Directory.CreateDirectory(Output)
+        For Each leftover As String In {"job.plt", "job.iso.plt"}
+            File.WriteAllText(Path.Combine(Output, leftover), "old")
+        Next
+
+        Using watcher As New MessageBoxWatcher
+            RunProgram(Sub(form)
+                           File.WriteAllText(Path.Combine(Input, "job.iso"), "ISO")
+                           WaitFor(Function() watcher.Messages.Count > 0)
+                       End Sub)
+
+            Assert.Equal(Path.Combine(Input, "job.iso"), g_vNomeFile)
+            Assert.StartsWith("Attenzione errore irreversibile sul lancio", watcher.Messages.Single())
+        End Using
+        Assert.Equal({"job.iso.plt", "job.plt"}.Where(Function(f) f <> destination), Directory.GetFiles(Output).Select(Function(f) Path.GetFileName(f)))
+    End Sub
+
+    <Fact>
+    Public Sub DroppedFileGoesToTheOutputFolderUnderTheNewExtension()
+        If RunInOwnProcess(Me) Then Return
+        SpoolJob("False", "job.plt")
+    End Sub
+
+    <Fact>
+    Public Sub WithAddExtensionTheDestinationKeepsTheOldExtension()
+        If RunInOwnProcess(Me) Then Return
+        SpoolJob("True", "job.iso.plt")
+    End Sub
+
+    <Fact>
+    Public Sub FermaStopsWatchingAndAvviaSavesTheEditedSettingsForTheNextStart()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings()
+        Dim newOutput As String = Output & "2"
+
+        RunProgram(Sub(form)
+                       form.btnFerma.PerformClick()
+                       Assert.False(form.FSW.EnableRaisingEvents)
+                       Assert.True(form.GroupBox1.Enabled)
+
+                       form.txtSpoolOUT.Text = newOutput
+                       form.txtTimer2.Text = "250"
+                       form.txtEstenzione.Text = "hpg"
+                       form.ckAutoDel.Checked = True
+                       form.ckAddValue.Checked = True
+                       form.btnAvvia.PerformClick()
+                       Assert.True(form.FSW.EnableRaisingEvents)
+                       form.btnClose.PerformClick()
+                   End Sub)
+
+        g_vSpoolOutputValue = Nothing
+        g_vAutoDelValue = Nothing
+        LoadIniFiles()
+        Assert.Equal({Input, newOutput, "True", "250", "hpg", "True", "*.iso"},
+                     {g_vSpoolInputValue, g_vSpoolOutputValue, g_vAutoDelValue, g_vTimer2Value, g_vExtentionsValue, g_vAddExtValue, g_vFilter})
+    End Sub
+
+    <Fact>
+    Public Sub TrayMenuOpensTheFoldersAndStartsMark()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings()
+        ' explorer.exe is found on PATH; the stand-ins lie beside MarkSpooling.exe, as here.
+        Environment.SetEnvironmentVariable("PATH", Application.StartupPath & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+        Dim explorerLog As String = Path.Combine(Application.StartupPath, "explorer.log")
+        Dim markLog As String = Path.Combine(Application.StartupPath, "Mark.log")
+        File.Delete(explorerLog)
+        File.Delete(markLog)
+
+        RunProgram(Sub(form)
+                       form.SpoolingOutpuToolStripMenuItem.PerformClick()
+                       WaitFor(Function() File.Exists(explorerLog))
+                       form.MarkToolStripMenuItem.PerformClick()
+                       WaitFor(Function() File.Exists(markLog))
+                       form.EsciToolStripMenuItem.PerformClick()
+                   End Sub)
+
+        Threading.Thread.Sleep(500)
+        Assert.Equal("explorer.exe asked to open: " & AddBackSlash(Output), File.ReadAllText(explorerLog).Trim())
+        Assert.Equal("Mark.exe started with:", File.ReadAllText(markLog).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub FileInUseWhileAnotherHolderHasItOpenOrItIsMissing()
+        Dim fileName As String = Path.GetTempFileName()
+        Using File.Open(fileName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.True(FileInUse(fileName))
+        End Using
+        Assert.False(FileInUse(fileName))
+        File.Delete(fileName)
+        Assert.True(FileInUse(fileName))
+    End Sub
+End Class
