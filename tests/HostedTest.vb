@@ -19,16 +19,26 @@ Friend Module HostedTest
     Friend Function RunInOwnProcess(ByVal test As Object, <CallerMemberName> Optional ByVal method As String = "") As Boolean
         Dim name As String = test.GetType().FullName & "." & method
         If Environment.GetEnvironmentVariable(TestVariable) = name Then Return False
-        Dim info As New ProcessStartInfo("mono", """" & Assembly.GetExecutingAssembly().Location & """ " & name) With {
+        Dim output As String = Nothing
+        Assert.True(RunThisAssembly({name}, TestVariable, name, output) = 0, name & " failed" & vbLf & output)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Starts this test assembly under Mono with the arguments and one environment variable set,
+    ''' and returns its exit code and what it printed; a run longer than two minutes is killed.
+    ''' </summary>
+    Friend Function RunThisAssembly(ByVal arguments As IEnumerable(Of String), ByVal variable As String, ByVal value As String, ByRef output As String) As Integer
+        Dim info As New ProcessStartInfo("mono", String.Join(" ", {Assembly.GetExecutingAssembly().Location}.Concat(arguments).Select(Function(a) """" & a & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables(TestVariable) = name
+        info.EnvironmentVariables(variable) = value
         Using p As Process = Process.Start(info)
-            Dim output As Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
+            Dim reading As Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
             If Not p.WaitForExit(120000) Then p.Kill()
             p.WaitForExit()
-            Assert.True(p.ExitCode = 0, name & " failed" & vbLf & output.Result)
+            output = reading.Result
+            Return p.ExitCode
         End Using
-        Return True
     End Function
 
     ''' <summary>

@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-
 ''' <summary>
 ''' Started as "mono DXFASTM.Tests.exe arguments", this assembly runs DXFASTM's own Sub main, which
 ''' reads those arguments from the command line, answers its message boxes (No when
@@ -29,19 +27,13 @@ Module TestHost
     ''' Runs DXFASTM with these arguments in a new process through Main above.
     ''' </summary>
     Friend Function RunDxfAstm(ByVal answer As String, ByVal ParamArray args As String()) As HostResult
-        Dim info As New ProcessStartInfo("mono", String.Join(" ", {Reflection.Assembly.GetExecutingAssembly().Location}.Concat(args).Select(Function(a) """" & a & """"))) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables("DXFASTM_TEST_ANSWER") = answer
+        Dim output As String = Nothing
+        RunThisAssembly(args, "DXFASTM_TEST_ANSWER", answer, output)
         Dim result As New HostResult
-        Using p As Process = Process.Start(info)
-            Dim output As Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
-            If Not p.WaitForExit(120000) Then p.Kill()
-            p.WaitForExit()
-            For Each line As String In output.Result.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                If line.StartsWith("MESSAGE ") Then result.Messages.Add(line.Substring(8).Replace("\n", vbLf).Replace("\r", vbCr))
-                If line.StartsWith("BEHIND ") Then result.FormsBehind.Add(line.Substring(7))
-            Next
-        End Using
+        For Each line As String In output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            If line.StartsWith("MESSAGE ") Then result.Messages.Add(line.Substring(8).Replace("\n", vbLf).Replace("\r", vbCr))
+            If line.StartsWith("BEHIND ") Then result.FormsBehind.Add(line.Substring(7))
+        Next
         Return result
     End Function
 
