@@ -27,6 +27,9 @@ Partial Class frmMain
         Me.FSW = New System.IO.FileSystemWatcher()
         Me.Time = New System.Windows.Forms.Timer(Me.components)
         Me.NotifyIcon1 = New System.Windows.Forms.NotifyIcon(Me.components)
+        ' Mono's NotifyIcon does not add itself to the container: added here, it is disposed with the
+        ' form and not by a finalizer after X is gone, which hangs or crashes the exit with a tray.
+        Me.components.Add(Me.NotifyIcon1)
         Me.ContextMenuStrip1 = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.ApriToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator1 = New System.Windows.Forms.ToolStripSeparator()

@@ -74,8 +74,9 @@ Public Class frmMain
                 File.Delete(vDestinationPath)
             End If
 
-            ' The quotes keep an install path that contains spaces as a single command token.
-            Dim strProgramma As String = Chr(34) & Application.StartupPath & "\Mark.exe" & Chr(34)
+            ' ProcessStartInfo takes the file itself, spaces and all; written in quotes, Mono looks the
+            ' quotes up as part of the name. The Arguments keep the input path in quotes.
+            Dim strProgramma As String = Application.StartupPath & "\Mark.exe"
             Dim vMark As New Process
             vMark.StartInfo.FileName = strProgramma
             vMark.StartInfo.Arguments = Chr(34) & Percorso & Chr(34) & " " & "/Z"
@@ -253,7 +254,13 @@ Public Class frmMain
 #Region "Context Menu"
     Private Sub ApriToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ApriToolStripMenuItem.Click
         WindowState = FormWindowState.Normal
+        ' ShowInTaskbar recreates the window. Under Mono that never returns for a form that was
+        ' minimized before, unless the form is hidden meanwhile, and the new window raises Load
+        ' again (it would minimize the form once more): Load, raised once on Windows, is unhooked.
+        RemoveHandler MyBase.Load, AddressOf frmMain_Load
+        Me.Hide()
         Me.ShowInTaskbar = True
+        Me.Show()
     End Sub
 
     Private Sub MarkToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MarkToolStripMenuItem.Click

@@ -11,7 +11,7 @@ Public Class SpoolingTests
 
     Private Sub WriteSettings(Optional ByVal addExtension As String = "False")
         File.WriteAllLines(Path.Combine(Application.StartupPath, "MarkSpooling.ini"),
-                           {"SpoolInput=" & Input, "SpoolOutput=" & Output, "AutoDelete=False", "Timer=100", "Extension=plt", "AddExtension=" & addExtension, "Filter=*.iso"})
+                           {"SpoolInput=" & Input, "SpoolOutput=" & Output, "AutoDelete=True", "Timer=100", "Extension=plt", "AddExtension=" & addExtension, "Filter=*.iso"})
     End Sub
 
     Private Shared Sub RunProgram(ByVal action As Action(Of frmMain))
@@ -28,7 +28,7 @@ Public Class SpoolingTests
         Using watcher As New MessageBoxWatcher(DialogResult.Yes)
             RunProgram(Sub(form)
                            Assert.Equal({Input, Output, "100", "plt"}, {form.txtSpoolIn.Text, form.txtSpoolOUT.Text, form.txtTimer2.Text, form.txtEstenzione.Text})
-                           Assert.Equal({False, False}, {form.ckAutoDel.Checked, form.ckAddValue.Checked})
+                           Assert.Equal({True, False}, {form.ckAutoDel.Checked, form.ckAddValue.Checked})
                            Assert.Equal({Input, "*.iso"}, {form.FSW.Path, form.FSW.Filter})
                            Assert.True(form.FSW.EnableRaisingEvents)
                            Assert.True(form.Timer1.Enabled)
@@ -42,26 +42,27 @@ Public Class SpoolingTests
     End Sub
 
     ''' <summary>
-    ''' A file dropped in the input folder is recorded, its leftover destination removed, and Mark.exe
-    ''' started: under Mono that launch fails (it looks up the quoted name) and ends in its message.
+    ''' A file dropped in the input folder is handed to Mark.exe with /Z; once the plot file stands
+    ''' under the destination name (a leftover one is removed first), the input is deleted.
     ''' </summary>
     Private Sub SpoolJob(ByVal addExtension As String, ByVal destination As String)
         WriteSettings(addExtension)
+        Dim markLog As String = Path.Combine(Application.StartupPath, "Mark.log")
+        File.Delete(markLog)
         Directory.CreateDirectory(Output)
-        For Each leftover As String In {"job.plt", "job.iso.plt"}
-            File.WriteAllText(Path.Combine(Output, leftover), "old")
-        Next
+        File.WriteAllText(Path.Combine(Output, destination), "old")
+        Dim job As String = Path.Combine(Input, "job.iso")
 
         Using watcher As New MessageBoxWatcher
             RunProgram(Sub(form)
-                           File.WriteAllText(Path.Combine(Input, "job.iso"), "ISO")
-                           WaitFor(Function() watcher.Messages.Count > 0)
+                           File.WriteAllText(job, "ISO")
+                           WaitFor(Function() Not File.Exists(job))
                        End Sub)
-
-            Assert.Equal(Path.Combine(Input, "job.iso"), g_vNomeFile)
-            Assert.StartsWith("Attenzione errore irreversibile sul lancio", watcher.Messages.Single())
+            Assert.Empty(watcher.Messages)
         End Using
-        Assert.Equal({"job.iso.plt", "job.plt"}.Where(Function(f) f <> destination), Directory.GetFiles(Output).Select(Function(f) Path.GetFileName(f)))
+        Assert.Equal("Mark.exe started with: " & job & " /Z", File.ReadAllText(markLog).Trim())
+        Assert.Equal({destination}, Directory.GetFiles(Output).Select(Function(f) Path.GetFileName(f)))
+        Assert.Equal("ISO", File.ReadAllText(Path.Combine(Output, destination)))
     End Sub
 
     <Fact>
@@ -90,7 +91,7 @@ Public Class SpoolingTests
                        form.txtSpoolOUT.Text = newOutput
                        form.txtTimer2.Text = "250"
                        form.txtEstenzione.Text = "hpg"
-                       form.ckAutoDel.Checked = True
+                       form.ckAutoDel.Checked = False
                        form.ckAddValue.Checked = True
                        form.btnAvvia.PerformClick()
                        Assert.True(form.FSW.EnableRaisingEvents)
@@ -100,8 +101,22 @@ Public Class SpoolingTests
         g_vSpoolOutputValue = Nothing
         g_vAutoDelValue = Nothing
         LoadIniFiles()
-        Assert.Equal({Input, newOutput, "True", "250", "hpg", "True", "*.iso"},
+        Assert.Equal({Input, newOutput, "False", "250", "hpg", "True", "*.iso"},
                      {g_vSpoolInputValue, g_vSpoolOutputValue, g_vAutoDelValue, g_vTimer2Value, g_vExtentionsValue, g_vAddExtValue, g_vFilter})
+    End Sub
+
+    <Fact>
+    Public Sub ApriShowsTheWindowInTheTaskbarAndEsciClosesTheProgram()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings()
+
+        RunProgram(Sub(form)
+                       form.ApriToolStripMenuItem.PerformClick()
+                       Assert.Equal({True, True}, {form.Visible, form.ShowInTaskbar})
+                       Assert.Equal(FormWindowState.Normal, form.WindowState)
+                       form.EsciToolStripMenuItem.PerformClick()
+                       Assert.True(form.IsDisposed)
+                   End Sub)
     End Sub
 
     <Fact>
