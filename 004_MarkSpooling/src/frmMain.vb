@@ -34,6 +34,11 @@ Public Class frmMain
 
     End Sub
 #End Region
+    ''' <summary>
+    ''' Each file handed to Mark.exe, with its last write time then: Timer1 queues it again only once
+    ''' it is written anew.
+    ''' </summary>
+    Private vHandled As New Dictionary(Of String, Date)
     Private Sub Time_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Time.Tick
         Try
             Dim vInUse As Boolean = True
@@ -45,9 +50,10 @@ Public Class frmMain
                 i = i + 1
             Loop
             If vInUse = False Then
+                vHandled(Path.GetFullPath(g_vNomeFile)) = File.GetLastWriteTime(g_vNomeFile)
                 Lancia(g_vNomeFile)
-                ' Disabled only after Lancia returns. Because Lancia blocks until output exists,
-                ' each tick handles one file at most.
+                ' Disabled only after Lancia returns. Because Lancia blocks until output exists (or
+                ' Mark.exe has ended), each tick handles one file at most.
                 Time.Enabled = False
             End If
         Catch ex As Exception
@@ -81,8 +87,8 @@ Public Class frmMain
             vMark.StartInfo.FileName = strProgramma
             vMark.StartInfo.Arguments = Chr(34) & Percorso & Chr(34) & " " & "/Z"
             vMark.Start()
-            ' Runs on the UI thread, which is blocked until the destination appears. The loop
-            ' polls every g_vTimer2Value ms and has no other exit.
+            ' Runs on the UI thread, which is blocked until the destination appears, or Mark.exe has
+            ' ended without writing it. The loop polls every g_vTimer2Value ms.
             While True
                 If File.Exists(vDestinationPath) Then
                     If g_vAutoDelValue Then
@@ -99,9 +105,11 @@ Public Class frmMain
                     End If
                     Exit While
                 Else
+                    If vMark.HasExited AndAlso Not File.Exists(vDestinationPath) Then Exit While
                     System.Threading.Thread.Sleep(g_vTimer2Value)
                 End If
             End While
+            vMark.Dispose()
         Catch ex As Exception
             MsgBox("Attenzione errore irreversibile sul lancio di IxlaNia" & vbNewLine & vbNewLine & ex.Message, vbCritical, "Attenzione")
         End Try
@@ -208,9 +216,6 @@ Public Class frmMain
 
     Private Sub btnAvvia_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAvvia.Click
         Try
-            ' The watcher starts before the fields below are copied back. It uses the input folder
-            ' that was set before this click.
-            Call WatchDogOn()
             btnFerma.Enabled = True
             btnAvvia.Enabled = False
             Me.WindowState = FormWindowState.Minimized
@@ -221,6 +226,8 @@ Public Class frmMain
             g_vTimer2Value = txtTimer2.Text
             g_vExtentionsValue = txtEstenzione.Text
             g_vAddExtValue = ckAddValue.Checked
+            ' The watcher starts once the fields above are copied back, on the input folder typed.
+            Call WatchDogOn()
             GroupBox1.Enabled = False
             saveINI()
         Catch ex As Exception
@@ -300,24 +307,26 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Runs every 1000 ms. Each file found overwrites g_vNomeFile, so only the last file listed is
-    ''' left pending for Time_Tick.
+    ''' Runs every 1000 ms. Each file found that was not handed to Mark.exe since it was last written
+    ''' overwrites g_vNomeFile, so the last of them is left pending for Time_Tick, the others for
+    ''' later ticks.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        ' On an exception the scan is retried at once. Exit While is reached only after a pass
-        ' with no exception.
+        ' On an exception (the input folder is missing or unreadable) the scan waits for the next
+        ' tick.
         While True
             Try
                 Dim di As New IO.DirectoryInfo(g_vSpoolInputValue)
                 Dim aryFi As IO.FileInfo() = di.GetFiles
                 Dim fi As IO.FileInfo
                 For Each fi In aryFi
+                    If vHandled.ContainsKey(fi.FullName) AndAlso vHandled(fi.FullName) = fi.LastWriteTime Then Continue For
                     g_vNomeFile = AddBackSlash(g_vSpoolInputValue) & fi.Name
                     Time.Enabled = True
                 Next
                 Exit While
             Catch ex As Exception
-
+                Exit While
             End Try
         End While
 

@@ -9,9 +9,9 @@ Public Class SpoolingTests
     Private ReadOnly Input As String = Path.Combine(Path.GetTempPath(), "spool-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Output As String = Input & "-out"
 
-    Private Sub WriteSettings(Optional ByVal addExtension As String = "False")
+    Private Sub WriteSettings(Optional ByVal addExtension As String = "False", Optional ByVal autoDelete As String = "True")
         File.WriteAllLines(Path.Combine(Application.StartupPath, "MarkSpooling.ini"),
-                           {"SpoolInput=" & Input, "SpoolOutput=" & Output, "AutoDelete=True", "Timer=100", "Extension=plt", "AddExtension=" & addExtension, "Filter=*.iso"})
+                           {"SpoolInput=" & Input, "SpoolOutput=" & Output, "AutoDelete=" & autoDelete, "Timer=100", "Extension=plt", "AddExtension=" & addExtension, "Filter=*.iso"})
     End Sub
 
     Private Shared Sub RunProgram(ByVal action As Action(Of frmMain))
@@ -75,6 +75,73 @@ Public Class SpoolingTests
     Public Sub WithAddExtensionTheDestinationKeepsTheOldExtension()
         If RunInOwnProcess(Me) Then Return
         SpoolJob("True", "job.iso.plt")
+    End Sub
+
+    ''' <summary>
+    ''' The program goes on as it runs for the seconds given (a hung program never returns).
+    ''' </summary>
+    Private Shared Sub KeepRunning(ByVal seconds As Integer)
+        Dim until As Date = Date.Now.AddSeconds(seconds)
+        WaitFor(Function() Date.Now > until)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutAutoDeleteEachSpooledFileIsPlottedOnceAndKept()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings(autoDelete:="False")
+        Dim markLog As String = Path.Combine(Application.StartupPath, "Mark.log")
+        File.Delete(markLog)
+        Dim jobs As String() = {Path.Combine(Input, "a.iso"), Path.Combine(Input, "b.iso")}
+
+        RunProgram(Sub(form)
+                       For Each job As String In jobs
+                           File.WriteAllText(job, "ISO")
+                       Next
+                       WaitFor(Function() File.Exists(Path.Combine(Output, "a.plt")) AndAlso File.Exists(Path.Combine(Output, "b.plt")))
+                       KeepRunning(7)
+                   End Sub)
+        Assert.Equal(jobs.Select(Function(j) "Mark.exe started with: " & j & " /Z"), File.ReadAllLines(markLog).OrderBy(Function(l) l))
+        Assert.True(jobs.All(Function(j) File.Exists(j)))
+    End Sub
+
+    <Fact>
+    Public Sub WhenMarkWritesNoPlotFileTheSpoolerGoesOnAndKeepsTheInput()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings()
+        File.WriteAllText(Output, "a file, where Mark.exe cannot create the output folder")
+        Dim markLog As String = Path.Combine(Application.StartupPath, "Mark.log")
+        File.Delete(markLog)
+        Dim job As String = Path.Combine(Input, "job.iso")
+
+        Using watcher As New MessageBoxWatcher
+            RunProgram(Sub(form)
+                           File.WriteAllText(job, "ISO")
+                           WaitFor(Function() File.Exists(markLog))
+                           KeepRunning(3)
+                       End Sub)
+            Assert.Empty(watcher.Messages)
+        End Using
+        Assert.Equal({"Mark.exe started with: " & job & " /Z"}, File.ReadAllLines(markLog))
+        Assert.True(File.Exists(job))
+    End Sub
+
+    <Fact>
+    Public Sub AnInputFolderThatIsGoneForAWhileIsScannedAgainOnceItIsBack()
+        If RunInOwnProcess(Me) Then Return
+        WriteSettings()
+        Dim job As String = Path.Combine(Input, "job.iso")
+
+        Using watcher As New MessageBoxWatcher
+            RunProgram(Sub(form)
+                           Directory.Delete(Input)
+                           KeepRunning(2)
+                           Directory.CreateDirectory(Input)
+                           File.WriteAllText(job, "ISO")
+                           WaitFor(Function() Not File.Exists(job))
+                       End Sub)
+            Assert.Empty(watcher.Messages)
+        End Using
+        Assert.True(File.Exists(Path.Combine(Output, "job.plt")))
     End Sub
 
     <Fact>
