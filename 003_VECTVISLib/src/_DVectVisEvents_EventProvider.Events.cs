@@ -6,7 +6,7 @@ namespace VECTVISLib
 
     /// <summary>
     /// The provider's other part: the events of _DVectVisEvents_Event joined to the add_ and
-    /// remove_ methods, and Finalize, which Dispose calls.
+    /// remove_ methods, and the release of the connection, which the finalizer and Dispose run.
     /// </summary>
     internal sealed partial class _DVectVisEvents_EventProvider
     {
@@ -28,12 +28,15 @@ namespace VECTVISLib
             remove { this.remove_nomeFile(value); }
         }
 
-#pragma warning disable CS0465 // the name Dispose calls
+        ~_DVectVisEvents_EventProvider()
+        {
+            this.ReleaseConnection();
+        }
+
         /// <summary>
         /// Unadvises every sink still attached and releases the connection point.
         /// </summary>
-        public void Finalize()
-#pragma warning restore CS0465
+        private void ReleaseConnection()
         {
             bool lockTaken = false;
             try

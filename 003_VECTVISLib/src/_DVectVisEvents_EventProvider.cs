@@ -271,7 +271,7 @@ using System.Runtime.InteropServices.ComTypes;
 
         public void Dispose()
         {
-            this.Finalize();
+            this.ReleaseConnection();
             GC.SuppressFinalize(this);
         }
     }
