@@ -255,17 +255,21 @@ Partial Public Class clsBlock
         For Each l As clsLine In m_lines
             If l.Layer = layer Then
                 If layer = DXF_Layers.grade_reference_lines Then
+                    ' An alternate grade reference line has its number as a text on one of its
+                    ' ends (GetAlternateGradeReferenceLine); the first line without one is taken,
+                    ' also in a block with no texts. Uses exact equality, not PointsAreCoincident.
+                    Dim labelled As Boolean = False
                     For Each t As clsText In m_texts
-                        ' Uses exact equality, not PointsAreCoincident. A grade reference line
-                        ' is taken as soon as one text lies away from both of its ends. With
-                        ' no texts in the block, no grade reference line is ever returned.
-                        If (t.X <> l.X Or t.Y <> l.Y) And _
-                           (t.X <> l.X2 Or t.Y <> l.Y2) Then
-                            GetLayerFirstLine = l
-
-                            Exit Function
+                        If ((t.X = l.X And t.Y = l.Y) Or _
+                           (t.X = l.X2 And t.Y = l.Y2)) And IsNumeric(t.Text) Then
+                            labelled = True
                         End If
                     Next
+                    If Not labelled Then
+                        GetLayerFirstLine = l
+
+                        Exit Function
+                    End If
                 Else
                     GetLayerFirstLine = l
 
@@ -420,7 +424,7 @@ Partial Public Class clsBlock
                             'la linea è all'inizio del block
                             'REMEMBER: devo togliere il primo punto perchè il block non deve creare punti ridondanti
                             ReDim r(result.GetUpperBound(0) - 1)
-                            Array.ConstrainedCopy(result, 1, r, 0, result.GetUpperBound(0) - 1)
+                            Array.ConstrainedCopy(result, 1, r, 0, result.GetUpperBound(0))
                             result = r
                         ElseIf PointsAreCoincident(mirrorLine.X, mirrorLine.Y, result(result.GetUpperBound(0) - 1).X, result(result.GetUpperBound(0) - 1).Y) And PointsAreCoincident(mirrorLine.X2, mirrorLine.Y2, result(0).X, result(0).Y) Or _
                            PointsAreCoincident(mirrorLine.X, mirrorLine.Y, result(0).X, result(0).Y) And PointsAreCoincident(mirrorLine.X2, mirrorLine.Y2, result(result.GetUpperBound(0) - 1).X, result(result.GetUpperBound(0) - 1).Y) Then
@@ -552,7 +556,6 @@ Partial Public Class clsBlock
         Dim r() As Byte
         Dim i As Integer
         Dim stg As DocFileTypeLib.IStorage
-        Dim customError As clsCustomExceptions
 
         nodes = Nothing
         If File.Exists(endPath) Then
@@ -564,7 +567,7 @@ Partial Public Class clsBlock
         End If
 
         Try
-            If Not MyStgCreateDocFile(endPath, &H1012) Then customError = New clsCustomExceptions("(CreateDocFile)")
+            If Not MyStgCreateDocFile(endPath, &H1012) Then Throw New clsCustomExceptions("(CreateDocFile)")
 
             Dim version As PZO_Version
             version.major = 1
@@ -572,7 +575,7 @@ Partial Public Class clsBlock
 
             r = GetBufferPointerFromStructure(version)
             ' Only this stream sits at the root; every later stream names the DATA storage.
-            If Not PutStreamBuffer(endPath, String.Empty, String.Empty, "Version", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, String.Empty, String.Empty, "Version", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
 
             r = Nothing
 
@@ -593,7 +596,7 @@ Partial Public Class clsBlock
             gradingLine.p2.x = line.X2
             gradingLine.p2.y = line.Y2
             r = GetBufferPointerFromStructure(gradingLine)
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "grading line", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "grading line", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
 
             r = Nothing
 
@@ -609,9 +612,9 @@ Partial Public Class clsBlock
             grainLine.p2.x = line.X2
             grainLine.p2.y = line.Y2
             r = GetBufferPointerFromStructure(grainLine)
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "grain line", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "grain line", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             ' The grain line buffer is stored a second time as the text line.
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "text line", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "text line", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
 
             r = Nothing
 
@@ -626,7 +629,7 @@ Partial Public Class clsBlock
             sizes.taglie.numero_taglie = sa.GetUpperBound(0) + 1
 
             r = GetBufferPointerFromStructure(sizes)
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "sizes", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "sizes", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             r = Nothing
             sa = Nothing
 
@@ -635,7 +638,7 @@ Partial Public Class clsBlock
             ' 9 without a mirror line, 10 with one.
             att.flags = IIf(line Is Nothing, 9, 10)
             r = GetBufferPointerFromStructure(att)
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "attributes", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "attributes", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             r = Nothing
 
 
@@ -710,7 +713,7 @@ Partial Public Class clsBlock
                 r(2) = Nothing
                 r(3) = Nothing
             End If
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "nodes", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "nodes", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             r = Nothing
             nodes = Nothing
 
@@ -811,7 +814,7 @@ Partial Public Class clsBlock
                 r(2) = Nothing
                 r(3) = Nothing
             End If
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "notches", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "notches", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             r = Nothing
             nodes = Nothing
 
@@ -834,7 +837,7 @@ Partial Public Class clsBlock
 
             ' Written as a 4-byte Integer count.
             r = BitConverter.GetBytes(rs)
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "related shapes", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "related shapes", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             r = Nothing
 
             Dim marker As PZO_Markers
@@ -896,7 +899,7 @@ Partial Public Class clsBlock
                 r(3) = Nothing
             End If
 
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "markers", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "markers", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             r = Nothing
             nodes = Nothing
 
@@ -931,7 +934,7 @@ Partial Public Class clsBlock
 
             Array.ConstrainedCopy(rulesTable, 0, r, r.GetUpperBound(0) - 3, rulesTable.GetUpperBound(0) + 1)
 
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "linear rule table", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "linear rule table", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
 
             r = Nothing
 
@@ -968,7 +971,7 @@ Partial Public Class clsBlock
             ' The rule buffer is copied to the tail, right after the sizes record.
             Array.ConstrainedCopy(rulesTable, 0, r, r.GetUpperBound(0) - rulesTable.GetUpperBound(0), rulesTable.GetUpperBound(0) + 1)
 
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "rule table", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "rule table", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
 
             r = Nothing
 
@@ -994,7 +997,7 @@ Partial Public Class clsBlock
                         Dim plIntCutoutNameItem As String
 
                         plIntCutoutNameItem = "I" & notchPointsIndex.ToString ' Questi ultimi verranno identificati con I0...In
-                        If Not MyStgCreateSubStorage(endPath, plIntCutoutNameItem, &H1012) Then customError = New clsCustomExceptions("(CreateSubStorage)")
+                        If Not MyStgCreateSubStorage(endPath, plIntCutoutNameItem, &H1012) Then Throw New clsCustomExceptions("(CreateSubStorage)")
 
                         Select Case j
                             Case DXF_Layers.internal_lines
@@ -1012,7 +1015,7 @@ Partial Public Class clsBlock
                         att.flags += pl.Flag
 
                         r = GetBufferPointerFromStructure(att)
-                        If Not PutStreamBuffer(endPath, "DATA", plIntCutoutNameItem, "attributes", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+                        If Not PutStreamBuffer(endPath, "DATA", plIntCutoutNameItem, "attributes", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
                         r = Nothing
 
 
@@ -1063,7 +1066,7 @@ Partial Public Class clsBlock
                             r(2) = Nothing
                             r(3) = Nothing
                         End If
-                        If Not PutStreamBuffer(endPath, "DATA", plIntCutoutNameItem, "nodes", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+                        If Not PutStreamBuffer(endPath, "DATA", plIntCutoutNameItem, "nodes", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
                         r = Nothing
                         nodes = Nothing
 
@@ -1138,7 +1141,7 @@ Partial Public Class clsBlock
                             r(2) = Nothing
                             r(3) = Nothing
                         End If
-                        If Not PutStreamBuffer(endPath, "DATA", plIntCutoutNameItem, "notches", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+                        If Not PutStreamBuffer(endPath, "DATA", plIntCutoutNameItem, "notches", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
                         r = Nothing
                         nodes = Nothing
                     Next
@@ -1188,7 +1191,7 @@ Partial Public Class clsBlock
                 r(3) = Nothing
             End If
 
-            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "text blocks", r) Then customError = New clsCustomExceptions("(PutStreamBuffer)")
+            If Not PutStreamBuffer(endPath, "DATA", String.Empty, "text blocks", r) Then Throw New clsCustomExceptions("(PutStreamBuffer)")
             textBlocksItems = Nothing
 
             pl = Nothing
@@ -1237,6 +1240,7 @@ Partial Public Class clsBlock
                     Return False
                 End If
             Next
+            Return True
         Catch ex As Exception
             Return True
         End Try

@@ -474,8 +474,8 @@ Public Class clsDXF_exp
         If isBaseSize Then
             WritePoint(gradingLine.p1.x, gradingLine.p1.y, 2)
             WritePoint(gradingLine.p2.x, gradingLine.p2.y, 2)
-            WriteAlternateGradeReferenceLines(pzo, isBaseSize)
         End If
+        WriteAlternateGradeReferenceLines(pzo, isBaseSize)
     End Sub
 
     Private Sub WriteAlternateGradeReferenceLines(pzo As clsPZO, isBaseSize As Boolean)
@@ -759,7 +759,7 @@ Public Class clsDXF_exp
 
     ''' <summary>
     ''' Here a closed shape always gets a closing copy. Only for a closed shape does the last index
-    ''' read rule and notch data from node 0; an open shape uses its own last node.
+    ''' read rule data from node 0, and write no notch; an open shape uses its own last node.
     ''' </summary>
     Private Sub WriteInnerShapePoints(pzo As clsPZO, sh As clsInnerShape, index As Integer)
         Dim rule As Integer
@@ -805,7 +805,8 @@ Public Class clsDXF_exp
             End If
 
             Dim notch As PZO_AttributiTacca = pzo.GetNotchAtPoint(j, index)
-            If Not notch.bitmask_taglie = 0 Then
+            ' As for the outer outline, the closing copy writes no notch: node 0's is written once.
+            If Not notch.bitmask_taglie = 0 And Not (k = nodes.numero_nodi - 1 And closed) Then
                 If Not notch.distanza = 0 Then
                     MsgBox(GetLocalizedResourceString("msg0049") & pzo.PieceName & _
                            GetLocalizedResourceString("msg0050") & vbCrLf & GetLocalizedResourceString("msg0051"), _

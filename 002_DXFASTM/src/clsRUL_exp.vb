@@ -84,13 +84,15 @@ Public Class clsRUL_exp
     Private Sub WriteLine(ByVal line As String)
         Do While line.Length > MAX_LINE_LENGTH
             Dim offset As Integer = Math.Min(MAX_LINE_LENGTH + 1, line.Length - 1)
+            ' offset counts from 1: the piece is the offset - 1 characters before the space, which
+            ' starts the next piece. A space in front of the line is no place to split.
             Do
-                If line(offset) = SEP_CHAR Then
+                If line(offset - 1) = SEP_CHAR Then
                     Exit Do
                 End If
                 offset -= 1
-            Loop Until offset < 0
-            If offset < 0 Then offset = MAX_LINE_LENGTH + 1
+            Loop Until offset < 2
+            If offset < 2 Then offset = MAX_LINE_LENGTH + 1
             Dim l As String = Left(line, offset - 1)
             Me.m_streamWriter.WriteLine(l)
             line = Right(line, line.Length - (offset - 1))
@@ -137,11 +139,12 @@ Public Class clsRUL_exp
             ReDim revectors(basePtIndex - 1)
             n = String.Empty
             ' rec(j) is the step from size j to size j+1, so the last entry of rec is never read
-            ' and exactly NumberOfSizes values are written: negated cumulative steps below the
-            ' sample, zero at the sample, and running sums above it. For example, sizes S M L XL
+            ' (the loop reaches the last size only when it is the sample) and exactly
+            ' NumberOfSizes values are written: negated cumulative steps below the sample, zero at
+            ' the sample, and running sums above it. For example, sizes S M L XL
             ' with sample M and steps (0.5,0.2), (0.5,0.3), (0.6,0.3) give (-0.50,-0.20) (0,0)
             ' (0.50,0.30) (1.10,0.60).
-            For j As Integer = 0 To Me.m_ruleTableHeader.NumberOfSizes - 2
+            For j As Integer = 0 To Me.m_ruleTableHeader.NumberOfSizes - 1
 
                 If j < basePtIndex Then
                     ' setto i valori
@@ -162,6 +165,7 @@ Public Class clsRUL_exp
                         n &= "      0.00,     0.00"
                         P0.X = 0 : P0.Y = 0
                     End If
+                    If j = Me.m_ruleTableHeader.NumberOfSizes - 1 Then Exit For
                     p.X = rec(j).X + P0.X
                     P0.X = p.X
                     p.Y = rec(j).Y + P0.Y

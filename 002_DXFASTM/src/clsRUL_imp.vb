@@ -71,15 +71,17 @@ Public Class clsRUL_imp
             Array.ConstrainedCopy(TempBuffer, 0, retVal, FillStart, TempBuffer.GetUpperBound(0) + 1)
             FillStart += 4
             For i = 0 To m_header.NumberOfSizes - 1
-                ReDim Preserve retVal(retVal.GetUpperBound(0) + 1 + m_header.SizeList(i).Length + 1)
+                ReDim Preserve retVal(retVal.GetUpperBound(0) + 1 + Text.Encoding.Default.GetByteCount(m_header.SizeList(i)))
                 ' Each size name is written as a length byte followed by its text. A name longer
-                ' than 255 characters makes the Byte conversion throw.
-                retVal(FillStart) = CType(m_header.SizeList(i).Length, Byte)
+                ' than 255 bytes makes the Byte conversion throw.
+                retVal(FillStart) = CType(Text.Encoding.Default.GetByteCount(m_header.SizeList(i)), Byte)
                 FillStart += 1
                 TempBuffer = Text.Encoding.Default.GetBytes(m_header.SizeList(i))
                 Array.ConstrainedCopy(TempBuffer, 0, retVal, FillStart, TempBuffer.GetUpperBound(0) + 1)
                 FillStart += TempBuffer.GetUpperBound(0) + 1
             Next
+            ' Room for the Int32 rule count, as the other branch makes.
+            ReDim Preserve retVal(retVal.GetUpperBound(0) + 4)
         Else
             ' Without the full stream, the buffer starts with just the Int32 rule count.
             ReDim retVal(3)
@@ -218,9 +220,9 @@ Public Class clsRUL_imp
             'UNITS
             lineIndex = StringArrayIndexOf(m_file, "UNITS", False, 0)
             If lineIndex >= 0 Then m_header.Units = GetValue(m_file(lineIndex))
-            ' ENGLISH units are scaled by 25.4 (inches to millimetres); any other unit keeps
-            ' factor 1.
-            If m_header.Units.ToUpper = "ENGLISH" Then m_unitsConv = 25.4
+            ' ENGLISH units are scaled by 25.4 (inches to millimetres); any other unit, or none,
+            ' keeps factor 1.
+            If lineIndex >= 0 AndAlso m_header.Units.ToUpper = "ENGLISH" Then m_unitsConv = 25.4
             If lineIndex > m_ruleDeltaStartLine Then m_ruleDeltaStartLine = lineIndex
             'GRADE RULE TABLE
             lineIndex = StringArrayIndexOf(m_file, "GRADE RULE TABLE", False, 0)

@@ -436,7 +436,7 @@ Module modMain
             If g_Action = DXF_Action.Export Then
                 m_StyleSystemText.SizeList = Split(m_Sizes, ";", , CompareMethod.Text)
                 m_StyleSystemText.CreationDate = Format(Date.Today, "dd-MM-yyyy")
-                m_StyleSystemText.CreationTime = System.DateTime.Now.Hour.ToString & ":" & Format(System.DateTime.Now.Minute, "")
+                m_StyleSystemText.CreationTime = System.DateTime.Now.Hour.ToString & ":" & Format(System.DateTime.Now.Minute, "00")
                 m_StyleSystemText.Author = My.Application.Info.CompanyName & ";" & My.Application.Info.AssemblyName & ";" & My.Application.Info.Version.Major.ToString
                 m_StyleSystemText.StandardVersion = "D 6673-04"
             End If

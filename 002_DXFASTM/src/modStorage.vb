@@ -86,6 +86,7 @@ Module modStorage
     Public Function MyStgCreateSubStorage(ByRef filename As String, ByVal subStorageName As String, ByVal grfMode As Integer) As Boolean
         Dim astor1 As IStorage = Nothing
         Dim iname1 As IntPtr
+        Dim iname2 As IntPtr
         Dim coll As IStorage = Nothing
         Dim data As IStorage = Nothing
         Dim MyName1 As String
@@ -94,6 +95,7 @@ Module modStorage
         MyName1 = "DATA"
 
         iname1 = Marshal.StringToBSTR(subStorageName)
+        iname2 = Marshal.StringToBSTR(MyName1)
 
         Try
             ' Mode 18 is STGM_READWRITE | STGM_SHARE_EXCLUSIVE. Child storages must be opened
@@ -102,7 +104,7 @@ Module modStorage
 
             If Not coll Is Nothing Then
 
-                coll.OpenStorage(Marshal.StringToBSTR(MyName1), 0, 18, 0, 0, astor1)
+                coll.OpenStorage(iname2, 0, 18, 0, 0, astor1)
 
                 If Not astor1 Is Nothing Then
 
@@ -117,6 +119,7 @@ Module modStorage
         Catch ex As Exception
         Finally
             Marshal.FreeBSTR(iname1)
+            Marshal.FreeBSTR(iname2)
             If Not coll Is Nothing Then
                 Marshal.ReleaseComObject(coll)
             End If
@@ -158,6 +161,9 @@ Module modStorage
             ' storages and the stream use 16 (STGM_SHARE_EXCLUSIVE), because structured storage
             ' requires share-exclusive access for child elements.
             myobjstorage = MyStgOpenStorage(fileName, 32)
+            ' A failed open gives Nothing; it fails as the file not found (STG_E_FILENOTFOUND), so
+            ' ErrNotFound False leaves it without a message, as below.
+            If myobjstorage Is Nothing Then Throw New COMException(GetLocalizedResourceString("msg0024") & fileName, &H80030002)
 
             If storageName.Equals(String.Empty) Then
                 istrgDataAreaStorage = myobjstorage
@@ -191,10 +197,13 @@ Module modStorage
             ' empty array.
             ReDim buffer(statstg2.cbSize_LowPart - 1)
 
-            pstatstg2 = Marshal.UnsafeAddrOfPinnedArrayElement(buffer, 0)
+            ' Pinned, so the collector cannot move the array while the native read fills it.
+            Dim hBuffer As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
+            pstatstg2 = hBuffer.AddrOfPinnedObject()
 
             'read stream
             xStream.Read(pstatstg2, statstg2.cbSize_LowPart, 0)
+            hBuffer.Free()
 
         Catch excom As System.Runtime.InteropServices.COMException When Not ErrNotFound
             ' With ErrNotFound False, every COMException ends here without a message, not only
@@ -250,6 +259,8 @@ Module modStorage
         error_msg = GetLocalizedResourceString("msg0047") & fileName & vbCrLf
 
         Try
+            ' A Nothing buffer fails before the storage is opened, so the stored stream stays.
+            If buffer Is Nothing Then Throw New ArgumentNullException("buffer")
 
             myobjstorage = MyStgOpenStorage(fileName, 18)
 
@@ -275,10 +286,13 @@ Module modStorage
             End If
             ComplexDataStorage.OpenStream(Marshal.StringToBSTR(streamName), 0, 18, 0, xStream)
 
-            pstatstg2 = Marshal.UnsafeAddrOfPinnedArrayElement(buffer, 0)
+            ' Pinned, so the collector cannot move the array while the native write reads it.
+            Dim hBuffer As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
+            pstatstg2 = hBuffer.AddrOfPinnedObject()
 
             'Write scene buffer to stream
             xStream.Write(pstatstg2, buffer.GetUpperBound(0) + 1, nBytesWritten)
+            hBuffer.Free()
 
             'Verify if the writing is completed successfully
             If buffer.GetUpperBound(0) + 1 = nBytesWritten Then
@@ -414,10 +428,10 @@ Module modStorage
 
 
                     'incremento la dimensione del buffer
-                    ReDim Preserve buff(buff.GetUpperBound(0) + tmp_str.Length + 1)
+                    ReDim Preserve buff(buff.GetUpperBound(0) + System.Text.Encoding.Default.GetByteCount(tmp_str) + 1)
 
                     'aggiungo la lunghezza della stringa corrente
-                    buff(offset) = CByte(tmp_str.Length)
+                    buff(offset) = CByte(System.Text.Encoding.Default.GetByteCount(tmp_str))
                     offset = offset + 1
 
                     tmp = System.Text.Encoding.Default.GetBytes(tmp_str)
@@ -613,7 +627,7 @@ Module modStorage
 
                     ' Each label adds 32 fixed bytes, one length byte and the text. Example: text
                     ' "AB" adds 35 bytes.
-                    ReDim Preserve buff(buff.GetUpperBound(0) + 32 + struct.attributi_etichette(i).testo.Length + 1)
+                    ReDim Preserve buff(buff.GetUpperBound(0) + 32 + System.Text.Encoding.Default.GetByteCount(struct.attributi_etichette(i).testo) + 1)
 
                     'converto l'intero in un array di byte
                     tmp = BitConverter.GetBytes(struct.attributi_etichette(i).bitmask_taglie)
@@ -666,9 +680,8 @@ Module modStorage
                     offset = offset + tmp.GetUpperBound(0) + 1
 
 
-                    ' As with size names, text longer than 255 characters raises
-                    ' OverflowException.
-                    buff(offset) = CByte(struct.attributi_etichette(i).testo.length)
+                    ' As with size names, text longer than 255 bytes raises OverflowException.
+                    buff(offset) = CByte(System.Text.Encoding.Default.GetByteCount(struct.attributi_etichette(i).testo))
                     offset = offset + 1
 
                     tmp = System.Text.Encoding.Default.GetBytes(struct.attributi_etichette(i).testo)

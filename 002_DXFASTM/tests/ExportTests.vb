@@ -24,7 +24,7 @@ Public Class ExportTests
     End Function
 
     ''' <summary>
-    ''' Each block of the DXF as its texts (group 1) and its vertices ("x,y").
+    ''' Each block of the DXF as its texts (group 1), its vertices ("x,y") and its lines ("LINE layer").
     ''' </summary>
     Private Shared Function Blocks(ByVal dxf As String) As List(Of List(Of String))
         Dim lines As String() = File.ReadAllLines(dxf).Select(Function(l) l.Trim()).ToArray()
@@ -35,6 +35,7 @@ Public Class ExportTests
             If lines(i) = "0" AndAlso lines(i + 1) = "BLOCK" Then result.Add(New List(Of String))
             If inBlock AndAlso lines(i) = "0" AndAlso lines(i + 1) = "VERTEX" Then result.Last().Add(CSng(lines(i + 5)) & "," & CSng(lines(i + 7)))
             If inBlock AndAlso lines(i) = "1" Then result.Last().Add(lines(i + 1))
+            If inBlock AndAlso lines(i) = "0" AndAlso lines(i + 1) = "LINE" Then result.Last().Add("LINE " & lines(i + 3))
         Next
         Return result
     End Function
@@ -119,6 +120,52 @@ Public Class ExportTests
         RunDxfAstm("Yes", ExportCommand(folder, "", Piece(front, "Front"), Piece(front, "FRONT"), Piece(front, "Front1")))
 
         Assert.Equal({"Piece Name: Front", "Piece Name: FRONT1", "Piece Name: Front11"}, Blocks(Path.Combine(folder, "out.dxf")).Select(Function(b) b(0)))
+    End Sub
+
+    <Fact>
+    Public Sub AlternateGradeLinesGoIntoEverySizeAndACutoutNotchOnce()
+        Dim folder As String = NewWorkFolder()
+        Assert.Empty(RunDxfAstm("Yes", ImportTests.ImportCommand(folder, ImportTests.VariantDxf(folder))).Messages)
+
+        Dim result = RunDxfAstm("Yes", ExportCommand(folder, "DXF;RUL", Piece(Path.Combine(folder, "100.pzo"), "FRONT")))
+
+        Assert.Empty(result.Messages)
+        Dim dxf As String = Path.Combine(folder, "out.dxf")
+        ' The grade reference line and the alternate one, in each size.
+        Assert.Equal({2, 2, 2}, Blocks(dxf).Select(Function(b) b.Where(Function(e) e = "LINE 5").Count()))
+        ' The notch on the first node of the closed cutout, written with the base size.
+        Assert.Single(Regex.Matches(File.ReadAllText(dxf), "POINT\s+8\s+4\s+10\s+40\.000\s+20\s+30\.000\s"))
+    End Sub
+
+    ''' <summary>
+    ''' The lines of a .rul record that WriteLine may have wrapped, from the line that starts with
+    ''' start up to the next record, as one line with single spaces.
+    ''' </summary>
+    Private Shared Function RulRecord(ByVal rul As String(), ByVal start As String) As String
+        Dim i As Integer = Array.FindIndex(rul, Function(l) l.StartsWith(start))
+        Dim record As IEnumerable(Of String) = rul.Skip(i + 1).TakeWhile(Function(l) Not Regex.IsMatch(l, "^[A-Z ]+:"))
+        Return Regex.Replace(String.Join(" ", {rul(i)}.Concat(record)), "\s+", " ").Trim()
+    End Function
+
+    <Fact>
+    Public Sub RuleFileWithALongSizeListAndTheLastSizeAsSample()
+        Dim folder As String = NewWorkFolder()
+        Dim sizes As String() = {"XXS", "XS", "S", "M", "L", "XL", "XXL"}.Concat(Enumerable.Range(3, 13).Select(Function(n) n & "XL")).ToArray()
+        ' Rule 1 steps 5,2 and rule 2 steps 1,0 from each size to the next.
+        File.WriteAllLines(Path.Combine(folder, "rules.rul"), {"UNITS: METRIC", "NUMBER OF SIZES: " & sizes.Length, "SIZE LIST: " & String.Join(" ", sizes), "SAMPLE SIZE: M",
+                           "RULE: DELTA 1", String.Join(" ", sizes.Select(Function(s, i) 5 * (i - 3) & ".00, " & 2 * (i - 3) & ".00")),
+                           "RULE: DELTA 2", String.Join(" ", sizes.Select(Function(s, i) i - 3 & ".00, 0.00")), "END"})
+        Assert.Empty(RunDxfAstm("Yes", ImportTests.ImportCommand(folder, Path.Combine(folder, "pieces.dxf"))).Messages)
+        Dim command As String = ExportCommand(folder, "RUL", Piece(Path.Combine(folder, "101.pzo"), "BACK"))
+        File.WriteAllText(command, File.ReadAllText(command).Replace("<SampleSize>M<", "<SampleSize>15XL<").Replace("<Sizes>S;M;L;<", "<Sizes>" & String.Join(";", sizes) & ";<"))
+
+        Assert.Empty(RunDxfAstm("Yes", command).Messages)
+
+        Dim rul As String() = File.ReadAllLines(Path.Combine(folder, "out.rul"))
+        Assert.True(rul.All(Function(l) l.Length <= 80))
+        Assert.Equal("SIZE LIST: " & String.Join(" ", sizes), RulRecord(rul, "SIZE LIST:"))
+        ' The first rule is node 10,10's rule 2, from 19 steps below the sample to zero.
+        Assert.Equal("RULE: DELTA 1 " & String.Join(" ", sizes.Select(Function(s, i) i - 19 & ".00, 0.00")), RulRecord(rul, "RULE: DELTA 1"))
     End Sub
 
     <Fact>

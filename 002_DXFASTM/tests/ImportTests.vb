@@ -40,6 +40,8 @@ Public Class ImportTests
         Assert.Equal({2.0!, 6.0!, 2.0!}, {CSng(notch.tipo), notch.H, notch.B})
         Dim marker As PZO_AttributiPunto = front.GetMarkers().attributi_punti.Single()
         Assert.Equal({60.0!, 60.0!, 1, 2}, {marker.p.x, marker.p.y, marker.regola, marker.dimension})
+        ' Drill hole 8, sized (Z 2.5) 1, mirrored 2: no "NM" text at the point.
+        Assert.Equal(11S, marker.attributes)
         Assert.Equal("CUT 2", front.GetTextBlocks().attributi_etichette.Single().testo)
         Assert.Equal({110.0!, 20.0!, 110.0!, 100.0!}, {front.GetGrainLine().p1.x, front.GetGrainLine().p1.y, front.GetGrainLine().p2.x, front.GetGrainLine().p2.y})
 
@@ -48,6 +50,76 @@ Public Class ImportTests
         Assert.Equal({New PointF(5, 2), New PointF(5, 2), New PointF(0, 0)}, front.GetRuleVectors(1, baseIndex))
         Assert.Equal(1, baseIndex)
         Assert.Equal({New PointF(1, 0), New PointF(3, 1), New PointF(0, 0)}, front.GetRuleVectors(2, baseIndex))
+    End Sub
+
+    <Fact>
+    Public Sub RuleTableWithoutUnitsLineStillGivesItsSizesAndRules()
+        Dim folder As String = NewWorkFolder()
+        Dim rules As String = Path.Combine(folder, "rules.rul")
+        File.WriteAllLines(rules, File.ReadAllLines(rules).Where(Function(l) Not l.StartsWith("UNITS")))
+
+        Dim result = RunDxfAstm("Yes", ImportCommand(folder, Path.Combine(folder, "pieces.dxf")))
+
+        Assert.Empty(result.Messages)
+        Dim baseIndex As Integer
+        Assert.Equal({New PointF(5, 2), New PointF(5, 2), New PointF(0, 0)}, ReadPiece(Path.Combine(folder, "100.pzo")).GetRuleVectors(1, baseIndex))
+    End Sub
+
+    ''' <summary>
+    ''' The first block of pieces.dxf with, before its grade reference line, an alternate grade
+    ''' reference line labelled 0 (taken by the node at 210,10 with "# 1, 0") and a mirror line on
+    ''' the first side of the boundary, and a closed internal cutout with a notch on its first node.
+    ''' </summary>
+    Friend Shared Function VariantDxf(ByVal folder As String) As String
+        Dim dxf As String = File.ReadAllText(Path.Combine(folder, "pieces.dxf"))
+        Dim gradeLine As String = Entity("LINE", 5, "10", "0.0", "20", "0.0", "11", "30.0", "21", "0.0")
+        dxf = ReplaceFirst(dxf, gradeLine, Entity("LINE", 5, "10", "210.0", "20", "10.0", "11", "210.0", "21", "40.0") &
+                                           Entity("TEXT", 5, "10", "210.0", "20", "40.0", "40", "10.0", "1", "0") &
+                                           Entity("LINE", 6, "10", "10.0", "20", "10.0", "11", "210.0", "21", "10.0") & gradeLine)
+        dxf = ReplaceFirst(dxf, "20" & vbLf & "10.0" & vbLf & "40" & vbLf & "10.0" & vbLf & "1" & vbLf & "# 1" & vbLf, "20" & vbLf & "10.0" & vbLf & "40" & vbLf & "10.0" & vbLf & "1" & vbLf & "# 1, 0" & vbLf)
+        Dim cutout As String = Entity("POLYLINE", 11, "66", "1", "70", "1")
+        For Each xy As String() In {({"40.0", "30.0"}), ({"80.0", "30.0"}), ({"80.0", "50.0"}), ({"40.0", "50.0"}), ({"40.0", "30.0"})}
+            cutout &= Entity("VERTEX", 11, "10", xy(0), "20", xy(1))
+        Next
+        cutout &= "0" & vbLf & "SEQEND" & vbLf & Entity("POINT", 4, "10", "40.0", "20", "30.0", "30", "6.0", "39", "2.0")
+        dxf = ReplaceFirst(dxf, "0" & vbLf & "ENDBLK" & vbLf, cutout & "0" & vbLf & "ENDBLK" & vbLf)
+        Dim fileName As String = Path.Combine(folder, "variant.dxf")
+        File.WriteAllText(fileName, dxf)
+        Return fileName
+    End Function
+
+    Private Shared Function Entity(ByVal kind As String, ByVal layer As Integer, ByVal ParamArray groups As String()) As String
+        Return String.Join(vbLf, {"0", kind, "8", layer.ToString()}.Concat(groups)) & vbLf
+    End Function
+
+    Private Shared Function ReplaceFirst(ByVal text As String, ByVal oldValue As String, ByVal newValue As String) As String
+        Dim i As Integer = text.IndexOf(oldValue)
+        Return text.Substring(0, i) & newValue & text.Substring(i + oldValue.Length)
+    End Function
+
+    <Fact>
+    Public Sub AlternateGradeLineBeforeTheMainOneAndMirrorLineOnTheFirstSide()
+        Dim folder As String = NewWorkFolder()
+
+        Dim result = RunDxfAstm("Yes", ImportCommand(folder, VariantDxf(folder)))
+
+        Assert.Empty(result.Messages)
+        Dim front As clsPZO = ReadPiece(Path.Combine(folder, "100.pzo"))
+        ' The main grade reference line gives the origin; the boundary starts after the mirror line.
+        Assert.Equal({0.0!, 0.0!, 30.0!, 0.0!}, {front.GetGradingLine().p1.x, front.GetGradingLine().p1.y, front.GetGradingLine().p2.x, front.GetGradingLine().p2.y})
+        Assert.Equal({"210,10 #1", "210,110 #1", "10,110 #2", "10,10 #2"}, Points(front.GetNodes()))
+        Assert.Equal({"40,30 #0", "80,30 #0", "80,50 #0", "40,50 #0"}, Points(front.GetInnerShapes().Single().Nodes))
+    End Sub
+
+    <Fact>
+    Public Sub PieceFileThatCannotBeCreatedIsReportedOncePerPiece()
+        Dim folder As String = NewWorkFolder()
+        Dim missing As String = Path.Combine(folder, "missing")
+
+        Dim result = RunDxfAstm("Yes", CommandFile(folder, "<Action>Import</Action><FileName>" & Path.Combine(folder, "pieces.dxf") & "</FileName><DestinationPath>" & missing & "</DestinationPath><StartID>100</StartID>"))
+
+        Assert.Equal({"100", "101"}.Select(Function(id) Text("msg0022") & Path.Combine(missing, id & ".pzo") & vbCrLf & Text("msg0033") & "(CreateDocFile)"),
+                     result.Messages.Select(Function(m) m.Split({Text("msg0006")}, StringSplitOptions.None)(0)))
     End Sub
 
     <Fact>

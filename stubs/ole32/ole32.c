@@ -6,8 +6,8 @@
  * A root storage reads the whole compound file into memory through libgsf (GsfInfileMSOle).
  * Every storage and stream opened below it holds a reference on the root, and when the last
  * reference goes, the root writes the file back through libgsf (GsfOutfileMSOle) if anything
- * changed. The objects answer through COM vtables laid out as ole32's; the slots that DXFASTM
- * does not call answer E_NOTIMPL.
+ * changed; StgCreateDocfile writes the new file at once, as ole32 creates it. The objects answer
+ * through COM vtables laid out as ole32's; the slots that DXFASTM does not call answer E_NOTIMPL.
  */
 #include <gsf/gsf-infile-msole.h>
 #include <gsf/gsf-infile.h>
@@ -31,6 +31,7 @@ typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 #define E_NOINTERFACE ((HRESULT)0x80004002)
 #define E_POINTER ((HRESULT)0x80004003)
 #define STG_E_FILENOTFOUND ((HRESULT)0x80030002)
+#define STG_E_PATHNOTFOUND ((HRESULT)0x80030003)
 #define STG_E_ACCESSDENIED ((HRESULT)0x80030005)
 #define STG_E_FILEALREADYEXISTS ((HRESULT)0x80030050)
 #define STG_E_INVALIDNAME ((HRESULT)0x800300FC)
@@ -387,6 +388,11 @@ HRESULT StgCreateDocfile(const OLECHAR *pwcsName, uint32_t grfMode, uint32_t res
         return STG_E_FILEALREADYEXISTS;
     }
     stg = root_open(path, node_new("Root Entry", 1), grfMode | STGM_READWRITE);
+    /* As ole32 does, the file is created at once, so a folder that cannot hold it fails here. */
+    if (!root_save(((Obj *)stg)->root)) {
+        obj_Release(stg);
+        return STG_E_PATHNOTFOUND;
+    }
     ((Obj *)stg)->root->dirty = 1; /* a new file is written even if left empty */
     *ppstgOpen = stg;
     return S_OK;
