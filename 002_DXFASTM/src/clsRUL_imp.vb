@@ -71,12 +71,12 @@ Public Class clsRUL_imp
             Array.ConstrainedCopy(TempBuffer, 0, retVal, FillStart, TempBuffer.GetUpperBound(0) + 1)
             FillStart += 4
             For i = 0 To m_header.NumberOfSizes - 1
-                ReDim Preserve retVal(retVal.GetUpperBound(0) + 1 + Text.Encoding.Default.GetByteCount(m_header.SizeList(i)))
+                TempBuffer = Text.Encoding.Default.GetBytes(m_header.SizeList(i))
+                ReDim Preserve retVal(retVal.GetUpperBound(0) + 1 + TempBuffer.Length)
                 ' Each size name is written as a length byte followed by its text. A name longer
                 ' than 255 bytes makes the Byte conversion throw.
-                retVal(FillStart) = CType(Text.Encoding.Default.GetByteCount(m_header.SizeList(i)), Byte)
+                retVal(FillStart) = CType(TempBuffer.Length, Byte)
                 FillStart += 1
-                TempBuffer = Text.Encoding.Default.GetBytes(m_header.SizeList(i))
                 Array.ConstrainedCopy(TempBuffer, 0, retVal, FillStart, TempBuffer.GetUpperBound(0) + 1)
                 FillStart += TempBuffer.GetUpperBound(0) + 1
             Next

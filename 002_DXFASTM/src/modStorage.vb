@@ -427,14 +427,14 @@ Module modStorage
                     End If
 
 
+                    tmp = System.Text.Encoding.Default.GetBytes(tmp_str)
+
                     'incremento la dimensione del buffer
-                    ReDim Preserve buff(buff.GetUpperBound(0) + System.Text.Encoding.Default.GetByteCount(tmp_str) + 1)
+                    ReDim Preserve buff(buff.GetUpperBound(0) + tmp.Length + 1)
 
                     'aggiungo la lunghezza della stringa corrente
-                    buff(offset) = CByte(System.Text.Encoding.Default.GetByteCount(tmp_str))
+                    buff(offset) = CByte(tmp.Length)
                     offset = offset + 1
-
-                    tmp = System.Text.Encoding.Default.GetBytes(tmp_str)
 
                     System.Array.ConstrainedCopy(tmp, 0, buff, offset, tmp.GetUpperBound(0) + 1)
                     offset = offset + tmp.GetUpperBound(0) + 1
