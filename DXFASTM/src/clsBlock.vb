@@ -567,7 +567,7 @@ Partial Public Class clsBlock
         End If
 
         Try
-            If Not MyStgCreateDocFile(endPath, &H1012) Then Throw New clsCustomExceptions("(CreateDocFile)")
+            If Not MyStgCreateDocFile(endPath, STGMFlags.STGM_CREATE Or STGMFlags.STGM_SHARE_EXCLUSIVE Or STGMFlags.STGM_READWRITE) Then Throw New clsCustomExceptions("(CreateDocFile)")
 
             Dim version As PZO_Version
             version.major = 1
@@ -798,10 +798,10 @@ Partial Public Class clsBlock
                         .B = nodes(i).Width
                         .distanza = 0
                         .regola = 0
-                        ' A DXF angle above 3*10^28 is written as 0. Otherwise the angle in
+                        ' A DXF angle above SINGLE_NOT_ASSIGNED is written as 0. Otherwise the angle in
                         ' degrees is converted to radians and taken relative to the boundary
                         ' bisector, e.g. 90 degrees gives 1.5708 minus angBoundary.
-                        .angolo = IIf(nodes(i).Angle > 3 * 10 ^ 28, 0, nodes(i).Angle * 0.017453292 - angBoundary) 'In DXF gradi
+                        .angolo = IIf(nodes(i).Angle > SINGLE_NOT_ASSIGNED, 0, nodes(i).Angle * DEG2RAD - angBoundary) 'In DXF gradi
                     End With
 
 
@@ -997,7 +997,7 @@ Partial Public Class clsBlock
                         Dim plIntCutoutNameItem As String
 
                         plIntCutoutNameItem = "I" & notchPointsIndex.ToString ' Questi ultimi verranno identificati con I0...In
-                        If Not MyStgCreateSubStorage(endPath, plIntCutoutNameItem, &H1012) Then Throw New clsCustomExceptions("(CreateSubStorage)")
+                        If Not MyStgCreateSubStorage(endPath, plIntCutoutNameItem, STGMFlags.STGM_CREATE Or STGMFlags.STGM_SHARE_EXCLUSIVE Or STGMFlags.STGM_READWRITE) Then Throw New clsCustomExceptions("(CreateSubStorage)")
 
                         Select Case j
                             Case DXF_Layers.internal_lines
@@ -1130,7 +1130,7 @@ Partial Public Class clsBlock
                                     .B = nodes(i).Width
                                     .distanza = 0
                                     .regola = 0
-                                    .angolo = IIf(nodes(i).Angle > 3 * 10 ^ 28, 0, nodes(i).Angle * 0.017453292 - angBoundary)
+                                    .angolo = IIf(nodes(i).Angle > SINGLE_NOT_ASSIGNED, 0, nodes(i).Angle * DEG2RAD - angBoundary)
                                 End With
                             Next
                             r = GetBufferPointerFromStructure(pzoNotches)
@@ -1172,12 +1172,12 @@ Partial Public Class clsBlock
                         'rotaz
                         .rotaz = 0
                         'angolo
-                        .angolo = textBlocksItems(i).Angle / 57.29577951 'IN RADIANTI
+                        .angolo = textBlocksItems(i).Angle / RAD2DEG 'IN RADIANTI
                         'allineamento, altezza_testo e larghezza
                         .allineamenti = 0
                         .altezza_testo = textBlocksItems(i).Height
                         ' Label width is taken as 0.6 of the height: height 10 gives width 6.
-                        .larghezza = .altezza_testo * 0.6
+                        .larghezza = .altezza_testo * FONT_W_H_RATIO
                         'testo
                         .testo = textBlocksItems(i).Text.ToString.Replace("\"c, ControlChars.Lf)
                     End With
@@ -1278,7 +1278,7 @@ Partial Public Class clsBlock
                             ' becomes 100005 and "#0" becomes 100000. GetRuleNumbersList uses
                             ' the same mapping, and the two must stay in step so every node's
                             ' rule appears in the rule table.
-                            GetRuleNumberAtPoint = GetRuleNumberAtPoint * -1 + 100000.0
+                            GetRuleNumberAtPoint = GetRuleNumberAtPoint * -1 + MAX_POSITIVE_RULE_NUMBER
                         End If
 
 
@@ -1420,7 +1420,7 @@ Partial Public Class clsBlock
 
                     ra = sa.Substring(i + 1, j - i - 1).Trim
                     ruleNumber = ra
-                    If ruleNumber <= 0 Then ruleNumber = ruleNumber * -1 + 100000.0
+                    If ruleNumber <= 0 Then ruleNumber = ruleNumber * -1 + MAX_POSITIVE_RULE_NUMBER
 
                     If r.Contains(ruleNumber) = False Then r.Add(ruleNumber)
                 End If

@@ -302,29 +302,29 @@ Public Class clsDXF_exp
         Dim textLine As PZO_Line = pzo.GetTextLine
         Dim x As Single = textLine.p1.x
         Dim y As Single = textLine.p1.y
-        WriteText(x, y, 1, "Piece Name: " & pzo.PieceName, 0, 10)
+        WriteText(x, y, DXF_Layers.piece_boundary, "Piece Name: " & pzo.PieceName, 0, 10)
         y += 12
         ' An empty size is labelled with the sample size.
         If size = String.Empty Then size = m_styleSystemText.SampleSize
-        WriteText(x, y, 1, "Size: " & size, 0, 10)
+        WriteText(x, y, DXF_Layers.piece_boundary, "Size: " & size, 0, 10)
         y += 12
-        WriteText(x, y, 1, "Quantity: " & pzo.Quantity, 0, 10)
+        WriteText(x, y, DXF_Layers.piece_boundary, "Quantity: " & pzo.Quantity, 0, 10)
         y += 12
         ' Only the base size gets the layout lines; other sizes stop after Quantity.
         If isBaseSize Then
-            WriteText(x, y, 1, "Rotation: " & pzo.Rotation, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Rotation: " & pzo.Rotation, 0, 10)
             y += 12
-            WriteText(x, y, 1, "Flip: " & pzo.Flip, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Flip: " & pzo.Flip, 0, 10)
             y += 12
-            WriteText(x, y, 1, "Tilt: " & pzo.Tilt, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Tilt: " & pzo.Tilt, 0, 10)
             y += 12
-            WriteText(x, y, 1, "Fold: " & pzo.Fold, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Fold: " & pzo.Fold, 0, 10)
             y += 12
-            WriteText(x, y, 1, "Annotation: " & pzo.AnnotationText, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Annotation: " & pzo.AnnotationText, 0, 10)
             y += 12
-            WriteText(x, y, 1, "Category: " & pzo.Category, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Category: " & pzo.Category, 0, 10)
             y += 12
-            WriteText(x, y, 1, "Material: " & pzo.Category, 0, 10)
+            WriteText(x, y, DXF_Layers.piece_boundary, "Material: " & pzo.Category, 0, 10)
             y += 12
         End If
     End Sub
@@ -435,28 +435,28 @@ Public Class clsDXF_exp
         SetStyleSystemTextPosition()
 
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "ASTM/D13Proposal 1 Version: " & m_styleSystemText.StandardVersion, 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Units: " & m_styleSystemText.Units, 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Grade Rule Table: " & Path.GetFileNameWithoutExtension(m_styleSystemText.GradeRuleTable), 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Sample Size: " & m_styleSystemText.SampleSize, 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Author: " & m_styleSystemText.Author, 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Creation Time: " & m_styleSystemText.CreationTime, 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Creation Date: " & m_styleSystemText.CreationDate, 0, 10)
         m_styleSystemTextPosition.Y -= 12
-        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, 1, _
+        WriteText(m_styleSystemTextPosition.X, m_styleSystemTextPosition.Y, DXF_Layers.piece_boundary, _
                   "Style Name: " & m_styleSystemText.StyleName, 0, 10)
     End Sub
 
@@ -470,10 +470,10 @@ Public Class clsDXF_exp
         Dim gradingLine As PZO_GradingLine = pzo.GetGradingLine()
         m_boundingBox.EvaluatePoint(gradingLine.p1.x, gradingLine.p1.y)
         m_boundingBox.EvaluatePoint(gradingLine.p2.x, gradingLine.p2.y)
-        WriteLine(gradingLine.p1.x, gradingLine.p1.y, gradingLine.p2.x, gradingLine.p2.y, 5)
+        WriteLine(gradingLine.p1.x, gradingLine.p1.y, gradingLine.p2.x, gradingLine.p2.y, DXF_Layers.grade_reference_lines)
         If isBaseSize Then
-            WritePoint(gradingLine.p1.x, gradingLine.p1.y, 2)
-            WritePoint(gradingLine.p2.x, gradingLine.p2.y, 2)
+            WritePoint(gradingLine.p1.x, gradingLine.p1.y, DXF_Layers.turn_points)
+            WritePoint(gradingLine.p2.x, gradingLine.p2.y, DXF_Layers.turn_points)
         End If
         WriteAlternateGradeReferenceLines(pzo, isBaseSize)
     End Sub
@@ -486,12 +486,12 @@ Public Class clsDXF_exp
             m_boundingBox.EvaluatePoint(alternateGradeReferenceLines(j).p1.x, alternateGradeReferenceLines(j).p1.y)
             m_boundingBox.EvaluatePoint(alternateGradeReferenceLines(j).p2.x, alternateGradeReferenceLines(j).p2.y)
             WriteLine(alternateGradeReferenceLines(j).p1.x, alternateGradeReferenceLines(j).p1.y, _
-                      alternateGradeReferenceLines(j).p2.x, alternateGradeReferenceLines(j).p2.y, 5)
+                      alternateGradeReferenceLines(j).p2.x, alternateGradeReferenceLines(j).p2.y, DXF_Layers.grade_reference_lines)
             If isBaseSize Then
-                WritePoint(alternateGradeReferenceLines(j).p1.x, alternateGradeReferenceLines(j).p1.y, 2)
-                WritePoint(alternateGradeReferenceLines(j).p2.x, alternateGradeReferenceLines(j).p2.y, 2)
+                WritePoint(alternateGradeReferenceLines(j).p1.x, alternateGradeReferenceLines(j).p1.y, DXF_Layers.turn_points)
+                WritePoint(alternateGradeReferenceLines(j).p2.x, alternateGradeReferenceLines(j).p2.y, DXF_Layers.turn_points)
                 ' Each line is labelled with its array index j at its first end.
-                WriteText(alternateGradeReferenceLines(j).p1.x, alternateGradeReferenceLines(j).p1.y, 5, j.ToString, 0, 10)
+                WriteText(alternateGradeReferenceLines(j).p1.x, alternateGradeReferenceLines(j).p1.y, DXF_Layers.grade_reference_lines, j.ToString, 0, 10)
             End If
         Next
         alternateGradeReferenceLines = Nothing
@@ -506,23 +506,23 @@ Public Class clsDXF_exp
         Dim grainLine As PZO_Line = pzo.GetGrainLine()
         m_boundingBox.EvaluatePoint(grainLine.p1.x, grainLine.p1.y)
         m_boundingBox.EvaluatePoint(grainLine.p2.x, grainLine.p2.y)
-        WriteLine(grainLine.p1.x, grainLine.p1.y, grainLine.p2.x, grainLine.p2.y, 7)
+        WriteLine(grainLine.p1.x, grainLine.p1.y, grainLine.p2.x, grainLine.p2.y, DXF_Layers.grain_line)
         If isBaseSize Then
-            WritePoint(grainLine.p1.x, grainLine.p1.y, 2)
+            WritePoint(grainLine.p1.x, grainLine.p1.y, DXF_Layers.turn_points)
 
             If Not grainLine.n1 = 0 And m_rulGradings Then
                 Dim nextMove As PointF() = pzo.GetRuleVectors(grainLine.n1, rule)
                 Dim val As String = "# " & CStr(m_ruleTable.InsertRule(nextMove, rule))
                 nextMove = Nothing
-                WriteText(grainLine.p1.x, grainLine.p1.y, 2, val, 0, 10)
+                WriteText(grainLine.p1.x, grainLine.p1.y, DXF_Layers.turn_points, val, 0, 10)
             End If
 
-            WritePoint(grainLine.p2.x, grainLine.p2.y, 2)
+            WritePoint(grainLine.p2.x, grainLine.p2.y, DXF_Layers.turn_points)
             If Not grainLine.n2 = 0 And m_rulGradings Then
                 Dim nextMove As PointF() = pzo.GetRuleVectors(grainLine.n2, rule)
                 Dim val As String = "# " & CStr(m_ruleTable.InsertRule(nextMove, rule))
                 nextMove = Nothing
-                WriteText(grainLine.p2.x, grainLine.p2.y, 2, val, 0, 10)
+                WriteText(grainLine.p2.x, grainLine.p2.y, DXF_Layers.turn_points, val, 0, 10)
             End If
 
         End If
@@ -537,10 +537,10 @@ Public Class clsDXF_exp
         nodes.numero_nodi += 1
         ReDim Preserve nodes.attributi_nodi(nodes.numero_nodi - 1)
         nodes.attributi_nodi(nodes.numero_nodi - 1) = nodes.attributi_nodi(0)
-        StartPolyline(1, 1)
+        StartPolyline(DXF_Layers.piece_boundary, 1)
         For i As Integer = 0 To nodes.numero_nodi - 1
             m_boundingBox.EvaluatePoint(nodes.attributi_nodi(i).p.x, nodes.attributi_nodi(i).p.y)
-            WriteVertex(nodes.attributi_nodi(i).p.x, nodes.attributi_nodi(i).p.y, 1)
+            WriteVertex(nodes.attributi_nodi(i).p.x, nodes.attributi_nodi(i).p.y, DXF_Layers.piece_boundary)
         Next
         EndPolyline()
         If isBaseSize Then WritePoints(pzo)
@@ -553,7 +553,7 @@ Public Class clsDXF_exp
         If mirrorLine.p1.x = mirrorLine.p2.x And mirrorLine.p1.y = mirrorLine.p2.y Then Exit Sub
         m_boundingBox.EvaluatePoint(mirrorLine.p1.x, mirrorLine.p1.y)
         m_boundingBox.EvaluatePoint(mirrorLine.p2.x, mirrorLine.p2.y)
-        WriteLine(mirrorLine.p1.x, mirrorLine.p1.y, mirrorLine.p2.x, mirrorLine.p2.y, 6)
+        WriteLine(mirrorLine.p1.x, mirrorLine.p1.y, mirrorLine.p2.x, mirrorLine.p2.y, DXF_Layers.mirror_line)
     End Sub
 
     ''' <summary>
@@ -572,9 +572,9 @@ Public Class clsDXF_exp
             m_boundingBox.EvaluatePoint(nodes.attributi_nodi(i).p.x, nodes.attributi_nodi(i).p.y)
             Dim nodeLayer As Short
             If nodes.attributi_nodi(i).tipo = 1 Then '1 = corner, 0 = curve
-                nodeLayer = 2
+                nodeLayer = DXF_Layers.turn_points
             Else
-                nodeLayer = 3
+                nodeLayer = DXF_Layers.curve_points
             End If
             WritePoint(nodes.attributi_nodi(i).p.x, nodes.attributi_nodi(i).p.y, nodeLayer)
 
@@ -615,7 +615,7 @@ Public Class clsDXF_exp
                                GetLocalizedResourceString("msg0050") & vbCrLf & GetLocalizedResourceString("msg0051"), _
                                MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
                     Else
-                        WritePoint(nodes.attributi_nodi(j).p.x, nodes.attributi_nodi(j).p.y, 4)
+                        WritePoint(nodes.attributi_nodi(j).p.x, nodes.attributi_nodi(j).p.y, DXF_Layers.V_notch_I_notch)
                         ' These codes go straight after the POINT and extend it with z (30),
                         ' thickness (39) and angle (50), so nothing may be written between them.
                         m_streamWriter.WriteLine(" 30")
@@ -646,8 +646,8 @@ Public Class clsDXF_exp
                         p2.Y = CSng(nodes.attributi_nodi(i2).p.y)
                         p3.X = CSng(nodes.attributi_nodi(i3).p.x)
                         p3.Y = CSng(nodes.attributi_nodi(i3).p.y)
-                        ' 57.29577951 is 180/π and turns radians into degrees, so π/2 becomes 90.
-                        Dim bisectorAngle As Single = CSng((GetAngleBisector(p1, p2, p3, isClockwise) + notch.angolo) * 57.29577951)
+                        ' RAD2DEG is 180/π and turns radians into degrees, so π/2 becomes 90.
+                        Dim bisectorAngle As Single = CSng((GetAngleBisector(p1, p2, p3, isClockwise) + notch.angolo) * RAD2DEG)
                         m_streamWriter.WriteLine(" 50")
                         m_streamWriter.WriteLine(FmtSngValue(bisectorAngle, 3))
                     End If
@@ -664,7 +664,7 @@ Public Class clsDXF_exp
         Dim markers As PZO_Markers = pzo.GetMarkers
         For i As Integer = 0 To markers.numero_punti - 1
             m_boundingBox.EvaluatePoint(markers.attributi_punti(i).p.x, markers.attributi_punti(i).p.y)
-            WritePoint(markers.attributi_punti(i).p.x, markers.attributi_punti(i).p.y, 13)
+            WritePoint(markers.attributi_punti(i).p.x, markers.attributi_punti(i).p.y, DXF_Layers.drill_holes)
 
             If Not markers.attributi_punti(i).regola = 0 And m_rulGradings Then
                 Dim nextMove As PointF() = pzo.GetRuleVectors(markers.attributi_punti(i).regola, rule)
@@ -676,7 +676,7 @@ Public Class clsDXF_exp
                         val &= ", " & gradeReferenceLineIndex.ToString
                     End If
                 End If
-                WriteText(markers.attributi_punti(i).p.x, markers.attributi_punti(i).p.y, 13, val, 0, 10)
+                WriteText(markers.attributi_punti(i).p.x, markers.attributi_punti(i).p.y, DXF_Layers.drill_holes, val, 0, 10)
             End If
 
         Next
@@ -703,7 +703,7 @@ Public Class clsDXF_exp
             Next
             c = Nothing
             WriteText(etichette.attributi_etichette(i).p.x, etichette.attributi_etichette(i).p.y, _
-                      15, s, CSng(etichette.attributi_etichette(i).angolo * 57.29577951), etichette.attributi_etichette(i).altezza_testo)
+                      DXF_Layers.annotation_text, s, CSng(etichette.attributi_etichette(i).angolo * RAD2DEG), etichette.attributi_etichette(i).altezza_testo)
         Next
     End Sub
 
@@ -732,9 +732,9 @@ Public Class clsDXF_exp
             flag = attributes.flags And 12
             Select Case flag
                 Case 0, 4
-                    layer = 8
+                    layer = DXF_Layers.internal_lines
                 Case 8
-                    layer = 11
+                    layer = DXF_Layers.internal_cutouts
             End Select
             ' The closing copy is added only if the shape is closed and its ends do not already
             ' meet. Each shape needs at least one node.
@@ -780,9 +780,9 @@ Public Class clsDXF_exp
             m_boundingBox.EvaluatePoint(nodes.attributi_nodi(k).p.x, nodes.attributi_nodi(k).p.y)
             Dim nodeLayer As Short
             If nodes.attributi_nodi(k).tipo = 1 Then '1 = corner, 0 = curve
-                nodeLayer = 2
+                nodeLayer = DXF_Layers.turn_points
             Else
-                nodeLayer = 3
+                nodeLayer = DXF_Layers.curve_points
             End If
             WritePoint(nodes.attributi_nodi(k).p.x, nodes.attributi_nodi(k).p.y, nodeLayer)
 
@@ -812,7 +812,7 @@ Public Class clsDXF_exp
                            GetLocalizedResourceString("msg0050") & vbCrLf & GetLocalizedResourceString("msg0051"), _
                            MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
                 Else
-                    WritePoint(nodes.attributi_nodi(j).p.x, nodes.attributi_nodi(j).p.y, 4)
+                    WritePoint(nodes.attributi_nodi(j).p.x, nodes.attributi_nodi(j).p.y, DXF_Layers.V_notch_I_notch)
                     m_streamWriter.WriteLine(" 30")
                     m_streamWriter.WriteLine(FmtSngValue(notch.H, 3))
                     m_streamWriter.WriteLine(" 39")

@@ -10,7 +10,7 @@ Public Class clsPoint
     ''' <summary>
     ''' Angle keeps this value unless the file supplies group code 50.
     ''' </summary>
-    Private m_angle As Single = 3.0E+38F
+    Private m_angle As Single = MAX_POSITIVE_SINGLE
 
     Friend Property Width
         Get

@@ -222,7 +222,7 @@ Public Class clsRUL_imp
             If lineIndex >= 0 Then m_header.Units = GetValue(m_file(lineIndex))
             ' ENGLISH units are scaled by 25.4 (inches to millimetres); any other unit, or none,
             ' keeps factor 1.
-            If lineIndex >= 0 AndAlso m_header.Units.ToUpper = "ENGLISH" Then m_unitsConv = 25.4
+            If lineIndex >= 0 AndAlso m_header.Units.ToUpper = "ENGLISH" Then m_unitsConv = INCH2MM
             If lineIndex > m_ruleDeltaStartLine Then m_ruleDeltaStartLine = lineIndex
             'GRADE RULE TABLE
             lineIndex = StringArrayIndexOf(m_file, "GRADE RULE TABLE", False, 0)
@@ -260,7 +260,7 @@ Public Class clsRUL_imp
                     ' Zero and negative rule numbers are moved above 100000 to stay positive: 0
                     ' becomes 100000, -5 becomes 100005.
                     If newRuleNumber <= 0 Then
-                        newRuleNumber = newRuleNumber * -1 + 100000
+                        newRuleNumber = newRuleNumber * -1 + MAX_POSITIVE_RULE_NUMBER
                         buffer = newRuleNumber.ToString
                     End If
                     m_rules.attributi_regole(m_rules.numero_regole - 1).numero = CInt(buffer)

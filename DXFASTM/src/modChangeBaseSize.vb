@@ -31,11 +31,10 @@ Module modChangeBaseSize
         As Integer
 
     ''' <summary>
-    ''' Tests the literal bit rather than the mask constant; any code with it set, even one not
-    ''' listed below, counts as the library's own.
+    ''' Any code with the custom bit set, even one not listed below, counts as the library's own.
     ''' </summary>
     Private Function IsChangeBaseSizeError(ByVal nErr As Integer) As Boolean
-        IsChangeBaseSizeError = ((nErr And &H20000000) <> 0)
+        IsChangeBaseSizeError = ((nErr And CHANGEBASESIZE_CUSTOM_ERROR_MASK) <> 0)
     End Function
 
     Private Function IsAnError(ByVal nErr As Integer) As Boolean

@@ -738,9 +738,9 @@ Module modMain
     ''' example, (0, 0) and (0.1, 0.19) are coincident.
     ''' </summary>
     Friend Function PointsAreCoincident(ByVal x1 As Single, ByVal y1 As Single, ByVal x2 As Single, ByVal y2 As Single) As Boolean
-        ' Coincident with a fixed tolerance of 0.2
-        PointsAreCoincident = (x1 < (x2 + 0.2)) And (x1 > (x2 - 0.2)) And (y1 < (y2 + 0.2)) And _
-        (y1 > (y2 - 0.2))
+        ' Coincident with the fixed tolerance GLOBAL_TOLERANCE
+        PointsAreCoincident = (x1 < (x2 + GLOBAL_TOLERANCE)) And (x1 > (x2 - GLOBAL_TOLERANCE)) And (y1 < (y2 + GLOBAL_TOLERANCE)) And _
+        (y1 > (y2 - GLOBAL_TOLERANCE))
     End Function
 
     Friend Function GetNumberDecimalSeparator() As String

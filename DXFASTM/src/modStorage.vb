@@ -98,13 +98,12 @@ Module modStorage
         iname2 = Marshal.StringToBSTR(MyName1)
 
         Try
-            ' Mode 18 is STGM_READWRITE | STGM_SHARE_EXCLUSIVE. Child storages must be opened
-            ' share-exclusive, so DATA is opened with the same mode.
-            coll = MyStgOpenStorage(filename, 18)
+            ' Child storages must be opened share-exclusive, so DATA is opened with the same mode.
+            coll = MyStgOpenStorage(filename, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE)
 
             If Not coll Is Nothing Then
 
-                coll.OpenStorage(iname2, 0, 18, 0, 0, astor1)
+                coll.OpenStorage(iname2, 0, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, astor1)
 
                 If Not astor1 Is Nothing Then
 
@@ -157,10 +156,10 @@ Module modStorage
         error_msg = GetLocalizedResourceString("msg0036") & fileName & vbCrLf
 
         Try
-            ' The root is opened with mode 32, read-only with STGM_SHARE_DENY_WRITE. The nested
-            ' storages and the stream use 16 (STGM_SHARE_EXCLUSIVE), because structured storage
-            ' requires share-exclusive access for child elements.
-            myobjstorage = MyStgOpenStorage(fileName, 32)
+            ' The root is opened read-only with STGM_SHARE_DENY_WRITE. The nested storages and the
+            ' stream are read share-exclusive, because structured storage requires share-exclusive
+            ' access for child elements.
+            myobjstorage = MyStgOpenStorage(fileName, STGMFlags.STGM_SHARE_DENY_WRITE)
             ' A failed open gives Nothing; it fails as the file not found (STG_E_FILENOTFOUND), so
             ' ErrNotFound False leaves it without a message, as below.
             If myobjstorage Is Nothing Then Throw New COMException(GetLocalizedResourceString("msg0024") & fileName, &H80030002)
@@ -168,21 +167,21 @@ Module modStorage
             If storageName.Equals(String.Empty) Then
                 istrgDataAreaStorage = myobjstorage
             Else
-                myobjstorage.OpenStorage(Marshal.StringToBSTR(storageName), 0, 16, 0, 0, istrgDataAreaStorage)
+                myobjstorage.OpenStorage(Marshal.StringToBSTR(storageName), 0, STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, istrgDataAreaStorage)
             End If
 
             If subStorageName.Equals(String.Empty) Then
                 ComplexDataStorage = istrgDataAreaStorage
             Else
-                istrgDataAreaStorage.OpenStorage(Marshal.StringToBSTR(subStorageName), 0, 16, 0, 0, ComplexDataStorage)
+                istrgDataAreaStorage.OpenStorage(Marshal.StringToBSTR(subStorageName), 0, STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, ComplexDataStorage)
             End If
 
-            ComplexDataStorage.OpenStream(Marshal.StringToBSTR(streamName), 0, 16, 0, xStream)
+            ComplexDataStorage.OpenStream(Marshal.StringToBSTR(streamName), 0, STGMFlags.STGM_SHARE_EXCLUSIVE, 0, xStream)
 
             pstatstg2 = Marshal.AllocHGlobal(Marshal.SizeOf(statstg2))
-            ' Flag 1 is STATFLAG_NONAME. Stat leaves the name pointer unset, so only the HGlobal
-            ' block itself has to be freed afterwards.
-            xStream.Stat(pstatstg2, 1)
+            ' With STATFLAG_NONAME, Stat leaves the name pointer unset, so only the HGlobal block
+            ' itself has to be freed afterwards.
+            xStream.Stat(pstatstg2, STATFlags.STATFLAG_NONAME)
 
             ' The STATSTG bytes are copied into managed memory and read back as a structure.
             ' buffer is then reused for the stream data.
@@ -262,29 +261,28 @@ Module modStorage
             ' A Nothing buffer fails before the storage is opened, so the stored stream stays.
             If buffer Is Nothing Then Throw New ArgumentNullException("buffer")
 
-            myobjstorage = MyStgOpenStorage(fileName, 18)
+            myobjstorage = MyStgOpenStorage(fileName, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE)
 
             If storageName.Equals(String.Empty) Then
                 istrgDataAreaStorage = myobjstorage
             Else
-                myobjstorage.OpenStorage(Marshal.StringToBSTR(storageName), 0, 18, 0, 0, istrgDataAreaStorage)
+                myobjstorage.OpenStorage(Marshal.StringToBSTR(storageName), 0, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, istrgDataAreaStorage)
             End If
 
             If subStorageName.Equals(String.Empty) Then
                 ComplexDataStorage = istrgDataAreaStorage
             Else
-                istrgDataAreaStorage.OpenStorage(Marshal.StringToBSTR(subStorageName), 0, 18, 0, 0, ComplexDataStorage)
+                istrgDataAreaStorage.OpenStorage(Marshal.StringToBSTR(subStorageName), 0, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, ComplexDataStorage)
             End If
 
-            ' Flag 4114 is STGM_CREATE | STGM_SHARE_EXCLUSIVE | STGM_READWRITE. An existing stream
-            ' of the same name is replaced by an empty one, so the write below never leaves old
-            ' trailing bytes. The new stream is released and the same name is reopened for the
-            ' write.
-            ComplexDataStorage.CreateStream(Marshal.StringToBSTR(streamName), 4114, 0, 0, xStream)
+            ' With STGM_CREATE an existing stream of the same name is replaced by an empty one, so
+            ' the write below never leaves old trailing bytes. The new stream is released and the
+            ' same name is reopened for the write.
+            ComplexDataStorage.CreateStream(Marshal.StringToBSTR(streamName), STGMFlags.STGM_CREATE Or STGMFlags.STGM_SHARE_EXCLUSIVE Or STGMFlags.STGM_READWRITE, 0, 0, xStream)
             If Not xStream Is Nothing Then
                 Marshal.ReleaseComObject(xStream)
             End If
-            ComplexDataStorage.OpenStream(Marshal.StringToBSTR(streamName), 0, 18, 0, xStream)
+            ComplexDataStorage.OpenStream(Marshal.StringToBSTR(streamName), 0, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE, 0, xStream)
 
             ' Pinned, so the collector cannot move the array while the native write reads it.
             Dim hBuffer As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
