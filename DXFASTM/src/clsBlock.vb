@@ -32,34 +32,34 @@ Partial Public Class clsBlock
     End Property
 
     Private Sub SetBitmaskTaglie()
-        Dim ea As Integer
-        Dim ra As Byte()
-        Dim i As Integer
-        Dim sa() As String
+        Dim byteIndex As Integer
+        Dim maskBytes As Byte()
+        Dim sizesInByte As Integer
+        Dim sizes() As String
 
-        ' Four bytes hold at most 32 sizes. A 33rd size indexes ra(4) and raises
+        ' Four bytes hold at most 32 sizes. A 33rd size indexes maskBytes(4) and raises
         ' IndexOutOfRangeException.
-        ReDim ra(3)
-        ea = 0
+        ReDim maskBytes(3)
+        byteIndex = 0
 
-        i = 1
+        sizesInByte = 1
         ' An empty list still splits into one element, so the mask is never 0; it is at least
         ' 1.
-        sa = Split(m_sizeList, ";", -1, CompareMethod.Text)
-        For Each s As String In sa
+        sizes = Split(m_sizeList, ";", -1, CompareMethod.Text)
+        For Each s As String In sizes
             ' Shifts a 1 into the current byte for each size, eight sizes per byte. Three
             ' sizes give 7. Ten sizes give bytes 255 and 3, so the mask is 1023.
-            ra(ea) = ra(ea) * 2 + 1
-            If i = 8 Then
-                ea += 1
-                i = 0
+            maskBytes(byteIndex) = maskBytes(byteIndex) * 2 + 1
+            If sizesInByte = 8 Then
+                byteIndex += 1
+                sizesInByte = 0
             End If
-            i += 1
+            sizesInByte += 1
         Next
 
         ' Little-endian byte order puts the first eight sizes in the low bits.
-        m_bitmask_taglie = BitConverter.ToInt32(ra, 0)
-        sa = Nothing
+        m_bitmask_taglie = BitConverter.ToInt32(maskBytes, 0)
+        sizes = Nothing
     End Sub
 
     Friend Function Load(ByRef mf As clsMemoryFile) As Boolean
@@ -724,7 +724,7 @@ Partial Public Class clsBlock
             notchesLayers(3) = DXF_Layers.check_notch
             notchesLayers(4) = DXF_Layers.U_notch
             Dim pzoNotches As PZO_Notches
-            Dim pPoint As PointF
+            Dim prevPoint As PointF
             Dim iBefore As Integer
             Dim iAfter As Integer
             Dim notchIndex As Integer
@@ -775,20 +775,20 @@ Partial Public Class clsBlock
                         iBefore = notchIndex - 1
                     End If
 
-                    pPoint.X = nodesInfo.attributi_nodi(iBefore).p.x
-                    pPoint.Y = nodesInfo.attributi_nodi(iBefore).p.y
-                    Dim note As PointF
-                    note.X = nodesInfo.attributi_nodi(notchIndex).p.x
-                    note.Y = nodesInfo.attributi_nodi(notchIndex).p.y
-                    Dim ps As PointF
-                    ps.X = nodesInfo.attributi_nodi(iAfter).p.x
-                    ps.Y = nodesInfo.attributi_nodi(iAfter).p.y
+                    prevPoint.X = nodesInfo.attributi_nodi(iBefore).p.x
+                    prevPoint.Y = nodesInfo.attributi_nodi(iBefore).p.y
+                    Dim notchPoint As PointF
+                    notchPoint.X = nodesInfo.attributi_nodi(notchIndex).p.x
+                    notchPoint.Y = nodesInfo.attributi_nodi(notchIndex).p.y
+                    Dim nextPoint As PointF
+                    nextPoint.X = nodesInfo.attributi_nodi(iAfter).p.x
+                    nextPoint.Y = nodesInfo.attributi_nodi(iAfter).p.y
 
                     ' Depends only on nodesInfo, so it is the same for every notch of this
                     ' shape.
                     bOrientedLeft = PolygonIsOrientedClockwise(nodesInfo)
 
-                    angBoundary = GetAngleBisector(pPoint, note, ps, bOrientedLeft)
+                    angBoundary = GetAngleBisector(prevPoint, notchPoint, nextPoint, bOrientedLeft)
 
                     With pzoNotches.attributi_tacche(i)
                         .ancora = notchIndex
@@ -1111,18 +1111,18 @@ Partial Public Class clsBlock
                                     iBefore = notchIndex - 1
                                 End If
 
-                                pPoint.X = nodesInfo.attributi_nodi(iBefore).p.x
-                                pPoint.Y = nodesInfo.attributi_nodi(iBefore).p.y
-                                Dim p As PointF
-                                p.X = nodesInfo.attributi_nodi(notchIndex).p.x
-                                p.Y = nodesInfo.attributi_nodi(notchIndex).p.y
-                                Dim Ps As PointF
-                                Ps.X = nodesInfo.attributi_nodi(iAfter).p.x
-                                Ps.Y = nodesInfo.attributi_nodi(iAfter).p.y
+                                prevPoint.X = nodesInfo.attributi_nodi(iBefore).p.x
+                                prevPoint.Y = nodesInfo.attributi_nodi(iBefore).p.y
+                                Dim notchPoint As PointF
+                                notchPoint.X = nodesInfo.attributi_nodi(notchIndex).p.x
+                                notchPoint.Y = nodesInfo.attributi_nodi(notchIndex).p.y
+                                Dim nextPoint As PointF
+                                nextPoint.X = nodesInfo.attributi_nodi(iAfter).p.x
+                                nextPoint.Y = nodesInfo.attributi_nodi(iAfter).p.y
 
                                 bOrientedLeft = PolygonIsOrientedClockwise(nodesInfo)
 
-                                angBoundary = GetAngleBisector(pPoint, p, Ps, bOrientedLeft)
+                                angBoundary = GetAngleBisector(prevPoint, notchPoint, nextPoint, bOrientedLeft)
 
                                 With pzoNotches.attributi_tacche(i)
                                     .ancora = notchIndex
@@ -1301,9 +1301,9 @@ Partial Public Class clsBlock
     ''' owned directly by the point count.
     ''' </summary>
     Private Function GetAlternateGradeReferenceLineNumberAtPoint(ByVal p As clsPoint) As Integer
-        Dim minor As Integer
+        Dim lineNumber As Integer
 
-        minor = Integer.MaxValue
+        lineNumber = Integer.MaxValue
         Try
             For Each t As clsText In m_texts
                 If PointsAreCoincident(t.X, t.Y, p.X, p.Y) And _
@@ -1320,7 +1320,7 @@ Partial Public Class clsBlock
                         If j <> -1 Then
                             ' The number after the comma: "#12,3" gives 3. The text must
                             ' contain both "#" and a comma.
-                            minor = sa.Substring(j + 1).Trim
+                            lineNumber = sa.Substring(j + 1).Trim
 
                             Exit For 'Ho trovato l'unico testo associato alla memorizzazione del punto. Esci e leggilo
                         End If
@@ -1331,7 +1331,7 @@ Partial Public Class clsBlock
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
-            GetAlternateGradeReferenceLineNumberAtPoint = minor
+            GetAlternateGradeReferenceLineNumberAtPoint = lineNumber
         End Try
     End Function
     ''' <summary>

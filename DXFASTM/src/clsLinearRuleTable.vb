@@ -27,18 +27,18 @@ Public Class clsLinearRuleTable : Inherits clsRuleTableBase
         Dim sviluppo As PZO_MisureSviluppo
         Dim returnMsg As String
         Dim buff_pos As Integer
-        Dim i, j, num_misure, num_pezzi As Integer
+        Dim i, j, num_regole, num_taglie As Integer
 
         sviluppo = New PZO_MisureSviluppo
         returnMsg = GetLocalizedResourceString("msg0035") & vbNewLine
 
         Try
             buff_pos = BufferPointer
-            num_misure = RuleCount()
-            num_pezzi = SizeCount()
-            ReDim sviluppo.sequenza(num_misure - 1, num_pezzi - 1)
-            For j = 0 To num_misure - 1
-                For i = 0 To num_pezzi - 1
+            num_regole = RuleCount()
+            num_taglie = SizeCount()
+            ReDim sviluppo.sequenza(num_regole - 1, num_taglie - 1)
+            For j = 0 To num_regole - 1
+                For i = 0 To num_taglie - 1
                     ' BitConverter reads the bytes in the machine's byte order.
                     sviluppo.sequenza(j, i) = BitConverter.ToSingle(buff, buff_pos)
                     buff_pos += 4 'sizeof(float)

@@ -348,7 +348,7 @@ Public Class clsPZO
             '   This will be a collection of points and would be appropriate for any piece
             '   that needs anything more than two points.
 
-            m_AlternateGradeReferenceLine = BuidAlternateGradeReferenceLineStructure()
+            m_AlternateGradeReferenceLine = BuildAlternateGradeReferenceLineStructure()
 
             Return True
 
@@ -364,13 +364,13 @@ Public Class clsPZO
         Dim Notch As PZO_AttributiTacca
         Dim Notches As PZO_Notches
 
-        Dim bit_number As Integer
-        Dim tmpstr As String
+        Dim offset As Integer
+        Dim baseMsg As String
         Dim tmpByte() As Byte
 
         Notches = New PZO_Notches
         Notch = New PZO_AttributiTacca
-        tmpstr = GetLocalizedResourceString("msg0038") & m_pieceName & vbNewLine 'Errore nella lettura delle tacche della sagoma: 
+        baseMsg = GetLocalizedResourceString("msg0038") & m_pieceName & vbNewLine 'Errore nella lettura delle tacche della sagoma: 
 
         Try
             ' N.B.: Rimuovere questa linea per il testing del solo runtime!!!
@@ -384,12 +384,12 @@ Public Class clsPZO
             ' the leading Int32 count. The fields read reach byte 28 of the record, so Len(Notch)
             ' must be at least 29 or the read at offset 25 throws.
             ReDim tmpByte(Len(Notch) - 1)
-            bit_number = 4
+            offset = 4
 
             For i As Int32 = 0 To Notches.numero_tacche - 1
 
-                Buffer.BlockCopy(buff, bit_number, tmpByte, 0, tmpByte.GetLength(0))
-                bit_number = bit_number + tmpByte.GetLength(0)
+                Buffer.BlockCopy(buff, offset, tmpByte, 0, tmpByte.GetLength(0))
+                offset = offset + tmpByte.GetLength(0)
                 Notch.bitmask_taglie = BitConverter.ToInt32(tmpByte, 0)
                 Notch.tipo = tmpByte(4)
 
@@ -404,7 +404,7 @@ Public Class clsPZO
             Next
 
         Catch ex As Exception
-            MsgBox(tmpstr & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
+            MsgBox(baseMsg & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
         Finally
             BuildNotchesStructureFromBuffer = Notches
             tmpByte = Nothing
@@ -412,16 +412,16 @@ Public Class clsPZO
 
     End Function
     Private Function BuildNodesStructureFromBuffer(ByVal buff() As Byte) As PZO_Nodes
-        Dim tmpstr As String
+        Dim baseMsg As String
         Dim Nodes As PZO_Nodes
         Dim Node As PZO_AttributiNodo
-        Dim bit_number As Integer
+        Dim offset As Integer
         Dim tmpByte() As Byte
 
         Nodes = New PZO_Nodes
         Node = New PZO_AttributiNodo
 
-        tmpstr = GetLocalizedResourceString("msg0039") & m_pieceName & vbNewLine 'Errore nella lettura dei nodi della sagoma: 
+        baseMsg = GetLocalizedResourceString("msg0039") & m_pieceName & vbNewLine 'Errore nella lettura dei nodi della sagoma: 
 
         Try
             ' N.B.: Rimuovere questa linea per il testing del solo runtime!!!
@@ -431,11 +431,11 @@ Public Class clsPZO
             ' Records are Len(Node) bytes after the 4-byte count. The last field read is the byte
             ' at offset 21, so Len(Node) must be at least 22.
             ReDim tmpByte(Len(Node) - 1)
-            bit_number = 4
+            offset = 4
             For i As Integer = 0 To Nodes.numero_nodi - 1
 
-                Buffer.BlockCopy(buff, bit_number, tmpByte, 0, tmpByte.GetLength(0))
-                bit_number = bit_number + tmpByte.GetLength(0)
+                Buffer.BlockCopy(buff, offset, tmpByte, 0, tmpByte.GetLength(0))
+                offset = offset + tmpByte.GetLength(0)
                 Node.bitmask_taglie = BitConverter.ToInt32(tmpByte, 0)
                 Node.tipo = tmpByte(4)
                 Node.p.x = BitConverter.ToSingle(tmpByte, 5)
@@ -448,7 +448,7 @@ Public Class clsPZO
             Next
 
         Catch ex As Exception
-            MsgBox(tmpstr & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
+            MsgBox(baseMsg & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
 
         Finally
             BuildNodesStructureFromBuffer = Nodes
@@ -458,16 +458,16 @@ Public Class clsPZO
     End Function
     Private Function BuildMarkersStructureFromBuffer(ByVal buff() As Byte) As PZO_Markers
 
-        Dim tmpstr As String
+        Dim baseMsg As String
         Dim Markers As PZO_Markers
         Dim Marker As PZO_AttributiPunto
-        Dim bit_number As Integer
+        Dim offset As Integer
         Dim tmpByte() As Byte
 
         Markers = New PZO_Markers
         Marker = New PZO_AttributiPunto
 
-        tmpstr = GetLocalizedResourceString("msg0040") & m_pieceName & vbNewLine    'Errore nella lettura dei punti della sagoma: 
+        baseMsg = GetLocalizedResourceString("msg0040") & m_pieceName & vbNewLine    'Errore nella lettura dei punti della sagoma: 
 
         Try
             ' N.B.: Rimuovere questa linea per il testing del solo runtime!!!
@@ -477,11 +477,11 @@ Public Class clsPZO
             ' Records are Len(Marker) bytes after the 4-byte count. The last field read is the
             ' byte at offset 25, so Len(Marker) must be at least 26.
             ReDim tmpByte(Len(Marker) - 1)
-            bit_number = 4
+            offset = 4
             For i As Int32 = 0 To Markers.numero_punti - 1
 
-                Buffer.BlockCopy(buff, bit_number, tmpByte, 0, tmpByte.GetLength(0))
-                bit_number = bit_number + tmpByte.GetLength(0)
+                Buffer.BlockCopy(buff, offset, tmpByte, 0, tmpByte.GetLength(0))
+                offset = offset + tmpByte.GetLength(0)
                 Marker.bitmask_taglie = BitConverter.ToInt32(tmpByte, 0)
                 Marker.tipo = tmpByte(4)
                 Marker.attributes = BitConverter.ToInt16(tmpByte, 5)
@@ -496,7 +496,7 @@ Public Class clsPZO
             Next
 
         Catch ex As Exception
-            MsgBox(tmpstr & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
+            MsgBox(baseMsg & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
 
         Finally
             BuildMarkersStructureFromBuffer = Markers
@@ -507,59 +507,59 @@ Public Class clsPZO
 
     Private Function BuildTextBlocksStructureFromBuffer(ByVal buff() As Byte) As PZO_TextBlocks
 
-        Dim tmpstr As String, TextBlocks As PZO_TextBlocks, TextAttributes As PZO_AttributiEtichetta
-        Dim n_attr As Int32
+        Dim baseMsg As String, TextBlocks As PZO_TextBlocks, TextAttributes As PZO_AttributiEtichetta
+        Dim offset As Int32
 
         TextBlocks = New PZO_TextBlocks
         TextAttributes = New PZO_AttributiEtichetta
 
-        tmpstr = GetLocalizedResourceString("msg0041") & m_pieceName & vbNewLine
+        baseMsg = GetLocalizedResourceString("msg0041") & m_pieceName & vbNewLine
 
         Try
-            n_attr = 0
-            TextBlocks.numero = BitConverter.ToInt32(buff, n_attr)
+            offset = 0
+            TextBlocks.numero = BitConverter.ToInt32(buff, offset)
             ReDim TextBlocks.attributi_etichette(TextBlocks.numero - 1)
-            n_attr = n_attr + 4
+            offset = offset + 4
 
             ' Text blocks have no fixed size. 32 bytes of fixed fields (4+2+4+4+4+4+4+2+2+2) come
-            ' before the text, and the next block is read from wherever n_attr stands after the
+            ' before the text, and the next block is read from wherever offset stands after the
             ' text.
             For i As Int32 = 0 To TextBlocks.numero - 1
 
-                TextAttributes.bitmask_taglie = BitConverter.ToInt32(buff, n_attr)
-                n_attr = n_attr + 4
-                TextAttributes.flags = BitConverter.ToInt16(buff, n_attr)
-                n_attr = n_attr + 2
-                TextAttributes.p.x = BitConverter.ToSingle(buff, n_attr)
-                n_attr = n_attr + 4
-                TextAttributes.p.y = BitConverter.ToSingle(buff, n_attr)
-                n_attr = n_attr + 4
-                TextAttributes.regola = BitConverter.ToInt32(buff, n_attr)
-                n_attr = n_attr + 4
-                TextAttributes.rotaz = BitConverter.ToSingle(buff, n_attr)
-                n_attr = n_attr + 4
-                TextAttributes.angolo = BitConverter.ToSingle(buff, n_attr)
-                n_attr = n_attr + 4
-                TextAttributes.allineamenti = BitConverter.ToInt16(buff, n_attr)
-                n_attr = n_attr + 2
-                TextAttributes.altezza_testo = BitConverter.ToInt16(buff, n_attr)
-                n_attr = n_attr + 2
-                TextAttributes.larghezza = BitConverter.ToInt16(buff, n_attr)
-                n_attr = n_attr + 2
-                TextAttributes.testo = BuildStringFromBuffer(buff, n_attr)
+                TextAttributes.bitmask_taglie = BitConverter.ToInt32(buff, offset)
+                offset = offset + 4
+                TextAttributes.flags = BitConverter.ToInt16(buff, offset)
+                offset = offset + 2
+                TextAttributes.p.x = BitConverter.ToSingle(buff, offset)
+                offset = offset + 4
+                TextAttributes.p.y = BitConverter.ToSingle(buff, offset)
+                offset = offset + 4
+                TextAttributes.regola = BitConverter.ToInt32(buff, offset)
+                offset = offset + 4
+                TextAttributes.rotaz = BitConverter.ToSingle(buff, offset)
+                offset = offset + 4
+                TextAttributes.angolo = BitConverter.ToSingle(buff, offset)
+                offset = offset + 4
+                TextAttributes.allineamenti = BitConverter.ToInt16(buff, offset)
+                offset = offset + 2
+                TextAttributes.altezza_testo = BitConverter.ToInt16(buff, offset)
+                offset = offset + 2
+                TextAttributes.larghezza = BitConverter.ToInt16(buff, offset)
+                offset = offset + 2
+                TextAttributes.testo = BuildStringFromBuffer(buff, offset)
                 TextBlocks.attributi_etichette(i) = TextAttributes
 
             Next
 
         Catch ex As Exception
-            MsgBox(tmpstr & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
+            MsgBox(baseMsg & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
 
         Finally
             BuildTextBlocksStructureFromBuffer = TextBlocks
         End Try
 
     End Function
-    Private Function BuidAlternateGradeReferenceLineStructure() As PZO_Line()
+    Private Function BuildAlternateGradeReferenceLineStructure() As PZO_Line()
 
         ' chiamata da ReadFile() dopo che è stato letto tutto il file
 
@@ -568,14 +568,14 @@ Public Class clsPZO
         ' Nel caso in cui ci fossero più linee (punti nodi ed inner), questa procedura
         ' costruisce l'intero array di linee.
         '
-        Dim tmpstr As String, curridx As Int32, A() As PZO_Line
+        Dim baseMsg As String, curridx As Int32, lines() As PZO_Line
         Dim pox As Single, poy As Single, i As Int32, n As Int32
 
         Dim N_Cur As PZO_Nodes, Inner As clsInnerShape
 
         Dim p2x As Single, p2y As Single
 
-        tmpstr = GetLocalizedResourceString("msg0042") & m_pieceName & vbNewLine
+        baseMsg = GetLocalizedResourceString("msg0042") & m_pieceName & vbNewLine
 
         Try
             ' nodi 
@@ -587,19 +587,19 @@ Public Class clsPZO
 
                     ' The array grows by one slot per accepted entry, so entries keep the order
                     ' main nodes, then markers, then inner nodes.
-                    If A Is Nothing Then
+                    If lines Is Nothing Then
                         curridx = 0
-                        ReDim A(curridx)
+                        ReDim lines(curridx)
                     Else
-                        curridx = A.GetUpperBound(0) + 1
-                        ReDim Preserve A(curridx)
+                        curridx = lines.GetUpperBound(0) + 1
+                        ReDim Preserve lines(curridx)
                     End If
 
                     ' n1 holds the index within its own list and n2 says which list it is: -1 for
                     ' main nodes, -2 for markers, and 0 or more for the inner shape index.
                     ' GetGradeReferenceLineAtPoint searches by this pair, so the coding must stay
                     ' the same in all three loops.
-                    With A(curridx)
+                    With lines(curridx)
                         .n1 = n
                         .n2 = -1
                         .p1.x = m_Nodes.attributi_nodi(n).p.x
@@ -619,15 +619,15 @@ Public Class clsPZO
             For i = 0 To m_Markers.numero_punti - 1
                 If m_Markers.attributi_punti(i).regola <> 0 And m_Markers.attributi_punti(i).rotaz <> 0 Then
 
-                    If A Is Nothing Then
+                    If lines Is Nothing Then
                         curridx = 0
-                        ReDim A(curridx)
+                        ReDim lines(curridx)
                     Else
-                        curridx = A.GetUpperBound(0) + 1
-                        ReDim Preserve A(curridx)
+                        curridx = lines.GetUpperBound(0) + 1
+                        ReDim Preserve lines(curridx)
                     End If
 
-                    With A(curridx)
+                    With lines(curridx)
                         .n1 = i
                         .n2 = -2
                         .p1.x = m_Markers.attributi_punti(i).p.x
@@ -653,15 +653,15 @@ Public Class clsPZO
                     '
                     If N_Cur.attributi_nodi(n).regola <> 0 And N_Cur.attributi_nodi(n).rotaz <> 0 Then
 
-                        If A Is Nothing Then
+                        If lines Is Nothing Then
                             curridx = 0
-                            ReDim A(curridx)
+                            ReDim lines(curridx)
                         Else
-                            curridx = A.GetUpperBound(0) + 1
-                            ReDim Preserve A(curridx)
+                            curridx = lines.GetUpperBound(0) + 1
+                            ReDim Preserve lines(curridx)
                         End If
 
-                        With A(curridx)
+                        With lines(curridx)
                             .n1 = n
                             .n2 = i
                             .p1.x = N_Cur.attributi_nodi(n).p.x
@@ -680,13 +680,13 @@ Public Class clsPZO
             Next
 
         Catch ex As Exception
-            MsgBox(tmpstr & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
+            MsgBox(baseMsg & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, MsgBoxStyle.Critical, My.Application.Info.AssemblyName)
 
         Finally
             ' This is returned from Finally, so after an error the caller still gets the lines
             ' built so far, which may be Nothing.
-            BuidAlternateGradeReferenceLineStructure = A
-            A = Nothing
+            BuildAlternateGradeReferenceLineStructure = lines
+            lines = Nothing
         End Try
     End Function
     Friend Function GetGradeReferenceLineAtPoint(ByVal pointNumber As Int32, ByVal type As Int32) As Int32

@@ -41,7 +41,7 @@ Public Class clsRUL_exp
     End Sub
 
     Private Function OpenDestinationFileName(ByVal fileName As String) As StreamWriter
-        Dim objReader As StreamWriter = Nothing
+        Dim objWriter As StreamWriter = Nothing
         Try
             If File.Exists(fileName) Then
                 If MsgBox(GetLocalizedResourceString("msg0019") & _
@@ -56,12 +56,12 @@ Public Class clsRUL_exp
                     File.Delete(fileName)
                 End If
             End If
-            objReader = New StreamWriter(File.OpenWrite(fileName))
+            objWriter = New StreamWriter(File.OpenWrite(fileName))
         Catch Ex As Exception
             MsgBox(GetLocalizedResourceString("msg0023") & _
                                  fileName & vbCrLf & Ex.Message & GetLocalizedResourceString("msg0006") & Ex.Source, MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName)
         Finally
-            OpenDestinationFileName = objReader
+            OpenDestinationFileName = objWriter
         End Try
 
     End Function

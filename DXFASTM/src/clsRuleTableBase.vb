@@ -37,21 +37,21 @@ Public Class clsRuleTableBase
     End Sub
     Private Function BuildRuleTableStructureFromBuffer(buff As Byte()) As PZO_RuleTable
         Dim l As Integer
-        Dim nb As New PZO_RuleTable
-        Dim rl As New PZO_Rules
+        Dim ruleTable As New PZO_RuleTable
+        Dim rules As New PZO_Rules
         Dim str_err As String = GetLocalizedResourceString("msg0044") & vbNewLine
         Try
             l = 0
             ' Major
-            nb.versione.major = BitConverter.ToInt16(buff, l)
+            ruleTable.versione.major = BitConverter.ToInt16(buff, l)
             l = l + 2
             ' Minor
-            nb.versione.minor = BitConverter.ToInt16(buff, l)
+            ruleTable.versione.minor = BitConverter.ToInt16(buff, l)
             l = l + 2
             ' Name
-            nb.nome = BuildStringFromBuffer(buff, l)
+            ruleTable.nome = BuildStringFromBuffer(buff, l)
             ' Comment
-            nb.commento = BuildStringFromBuffer(buff, l)
+            ruleTable.commento = BuildStringFromBuffer(buff, l)
             ' Sizes
             Dim BuffTran As Byte() = New Byte(buff.GetLength(0) - l - 1) {}
             System.Buffer.BlockCopy(buff, l, BuffTran, 0, buff.GetLength(0) - l)
@@ -66,31 +66,31 @@ Public Class clsRuleTableBase
             If n < 0 OrElse n > (buff.Length - l) \ 8 Then
                 Throw New System.IO.InvalidDataException()
             End If
-            rl.numero_regole = n
+            rules.numero_regole = n
             ' rule definitions
-            ReDim rl.attributi_regole(rl.numero_regole - 1)
-            For i As Integer = 0 To rl.numero_regole - 1
+            ReDim rules.attributi_regole(rules.numero_regole - 1)
+            For i As Integer = 0 To rules.numero_regole - 1
                 ' Rule number
-                rl.attributi_regole(i).numero = BitConverter.ToInt32(buff, l)
+                rules.attributi_regole(i).numero = BitConverter.ToInt32(buff, l)
                 l += 4
                 ' Rule comment
-                rl.attributi_regole(i).commento = BuildStringFromBuffer(buff, l)
+                rules.attributi_regole(i).commento = BuildStringFromBuffer(buff, l)
                 ' Rule type
-                rl.attributi_regole(i).tipo = BitConverter.ToInt32(buff, l)
+                rules.attributi_regole(i).tipo = BitConverter.ToInt32(buff, l)
                 l += 4
             Next
             ' Grade vectors start here. clsRuleTable reads them from this offset after the base
             ' constructor returns.
             BufferPointer = l
             ' Save structure
-            nb.regole = rl
+            ruleTable.regole = rules
             ' Done
         Catch ex As Exception
             MsgBox(str_err & ex.Message & GetLocalizedResourceString("msg0006") & ex.Source, vbCritical, My.Application.Info.AssemblyName)
         Finally
             ' Returned from Finally, so a parse error shows the message box and yields a partial
             ' table. regole stays empty if the failure came before it was stored.
-            BuildRuleTableStructureFromBuffer = nb
+            BuildRuleTableStructureFromBuffer = ruleTable
         End Try
     End Function
 End Class

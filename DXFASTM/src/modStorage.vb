@@ -44,19 +44,19 @@ Module modStorage
     ''' interfaces being non-Nothing. The HRESULT is not checked, and any exception gives False.
     ''' </summary>
     Public Function MyStgCreateDocFile(ByRef filename As String, ByVal grfMode As Integer) As Boolean
-        Dim coll As IStorage = Nothing
-        Dim astor1 As IStorage = Nothing
+        Dim rootStorage As IStorage = Nothing
+        Dim dataStorage As IStorage = Nothing
         Dim nRes As Integer
         Dim bstrName As IntPtr = Marshal.StringToBSTR("DATA")
         Dim isCreated As Boolean = False
 
         Try
 
-            nRes = StgCreateDocfile(filename, grfMode, 0, coll)
+            nRes = StgCreateDocfile(filename, grfMode, 0, rootStorage)
 
-            If Not coll Is Nothing Then
-                coll.CreateStorage(bstrName, grfMode, 0, 0, astor1)
-                If Not astor1 Is Nothing Then
+            If Not rootStorage Is Nothing Then
+                rootStorage.CreateStorage(bstrName, grfMode, 0, 0, dataStorage)
+                If Not dataStorage Is Nothing Then
                     isCreated = True
                 End If
             End If
@@ -64,11 +64,11 @@ Module modStorage
         Catch ex As Exception
         Finally
             Marshal.FreeBSTR(bstrName)
-            If Not astor1 Is Nothing Then
-                Marshal.ReleaseComObject(astor1)
+            If Not dataStorage Is Nothing Then
+                Marshal.ReleaseComObject(dataStorage)
             End If
-            If Not coll Is Nothing Then
-                Marshal.ReleaseComObject(coll)
+            If Not rootStorage Is Nothing Then
+                Marshal.ReleaseComObject(rootStorage)
             End If
             MyStgCreateDocFile = isCreated
 
@@ -84,31 +84,28 @@ Module modStorage
     ''' as MyStgCreateDocFile creates it. Any failure is swallowed and gives False.
     ''' </summary>
     Public Function MyStgCreateSubStorage(ByRef filename As String, ByVal subStorageName As String, ByVal grfMode As Integer) As Boolean
-        Dim astor1 As IStorage = Nothing
-        Dim iname1 As IntPtr
-        Dim iname2 As IntPtr
-        Dim coll As IStorage = Nothing
-        Dim data As IStorage = Nothing
-        Dim MyName1 As String
+        Dim dataStorage As IStorage = Nothing
+        Dim bstrSubStorageName As IntPtr
+        Dim bstrDataName As IntPtr
+        Dim rootStorage As IStorage = Nothing
+        Dim subStorage As IStorage = Nothing
         Dim isCreated As Boolean = False
 
-        MyName1 = "DATA"
-
-        iname1 = Marshal.StringToBSTR(subStorageName)
-        iname2 = Marshal.StringToBSTR(MyName1)
+        bstrSubStorageName = Marshal.StringToBSTR(subStorageName)
+        bstrDataName = Marshal.StringToBSTR("DATA")
 
         Try
             ' Child storages must be opened share-exclusive, so DATA is opened with the same mode.
-            coll = MyStgOpenStorage(filename, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE)
+            rootStorage = MyStgOpenStorage(filename, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE)
 
-            If Not coll Is Nothing Then
+            If Not rootStorage Is Nothing Then
 
-                coll.OpenStorage(iname2, 0, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, astor1)
+                rootStorage.OpenStorage(bstrDataName, 0, STGMFlags.STGM_READWRITE Or STGMFlags.STGM_SHARE_EXCLUSIVE, 0, 0, dataStorage)
 
-                If Not astor1 Is Nothing Then
+                If Not dataStorage Is Nothing Then
 
-                    astor1.CreateStorage(iname1, grfMode, 0, 0, data)
-                    If Not data Is Nothing Then
+                    dataStorage.CreateStorage(bstrSubStorageName, grfMode, 0, 0, subStorage)
+                    If Not subStorage Is Nothing Then
                         isCreated = True
                     End If
                 End If
@@ -117,16 +114,16 @@ Module modStorage
 
         Catch ex As Exception
         Finally
-            Marshal.FreeBSTR(iname1)
-            Marshal.FreeBSTR(iname2)
-            If Not coll Is Nothing Then
-                Marshal.ReleaseComObject(coll)
+            Marshal.FreeBSTR(bstrSubStorageName)
+            Marshal.FreeBSTR(bstrDataName)
+            If Not rootStorage Is Nothing Then
+                Marshal.ReleaseComObject(rootStorage)
             End If
-            If Not astor1 Is Nothing Then
-                Marshal.ReleaseComObject(astor1)
+            If Not dataStorage Is Nothing Then
+                Marshal.ReleaseComObject(dataStorage)
             End If
-            If Not data Is Nothing Then
-                Marshal.ReleaseComObject(data)
+            If Not subStorage Is Nothing Then
+                Marshal.ReleaseComObject(subStorage)
             End If
             MyStgCreateSubStorage = isCreated
 
@@ -251,7 +248,7 @@ Module modStorage
         Dim ComplexDataStorage As DocFileTypeLib.IStorage = Nothing
         Dim xStream As DocFileTypeLib.IStream = Nothing
         Dim error_msg As String
-        Dim pstatstg2 As IntPtr
+        Dim pBuffer As IntPtr
         Dim ret As Boolean
         Dim nBytesWritten As Integer
 
@@ -286,10 +283,10 @@ Module modStorage
 
             ' Pinned, so the collector cannot move the array while the native write reads it.
             Dim hBuffer As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
-            pstatstg2 = hBuffer.AddrOfPinnedObject()
+            pBuffer = hBuffer.AddrOfPinnedObject()
 
             'Write scene buffer to stream
-            xStream.Write(pstatstg2, buffer.GetUpperBound(0) + 1, nBytesWritten)
+            xStream.Write(pBuffer, buffer.GetUpperBound(0) + 1, nBytesWritten)
             hBuffer.Free()
 
             'Verify if the writing is completed successfully

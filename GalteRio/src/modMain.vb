@@ -8,11 +8,11 @@ Module modMain
 
     Public Sub CreaCartelle()
         Try
-            Dim app_path As String = Environment.GetFolderPath(Environment.SpecialFolder.Windows)
+            Dim windowsPath As String = Environment.GetFolderPath(Environment.SpecialFolder.Windows)
             ' The install folders are fixed under C:\, so they are created only when the Windows
             ' folder path contains "C:\". Otherwise the user is told to install by hand and
             ' nothing is created.
-            If app_path.Contains("C:\") Then
+            If windowsPath.Contains("C:\") Then
                 frmMain.txtLog.Text = "[+]: Creazione struttura directory ... "
                 Directory.CreateDirectory(sPathInstall & "Backup\Pro2CAD\")
                 Directory.CreateDirectory(sPathInstall & "Backup\Pro2Fashion\")
