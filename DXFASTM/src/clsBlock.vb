@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.CompilerServices
 
 Partial Public Class clsBlock
     Inherits clsObjBase
@@ -538,10 +537,7 @@ Partial Public Class clsBlock
         End Try
     End Function
 
-    <MethodImpl(MethodImplOptions.NoInlining Or MethodImplOptions.NoOptimization)>
     Friend Sub Save(ByVal folder As String, ByRef ruleTable As clsRUL_imp, Optional ByVal _id As String = Nothing)
-        Const SUB_NAME As String = " clsBlock.Save"
-
         Dim endPath As String
         Dim errMess As String
 
@@ -555,7 +551,6 @@ Partial Public Class clsBlock
         Dim nodes() As clsPoint         'array contenente i punti attributi dei vari nodi
         Dim r() As Byte
         Dim i As Integer
-        Dim stg As DocFileTypeLib.IStorage
 
         nodes = Nothing
         If File.Exists(endPath) Then
@@ -1211,7 +1206,6 @@ Partial Public Class clsBlock
             Exit Sub
         Finally
             r = Nothing
-            stg = Nothing
             nodes = Nothing
         End Try
     End Sub

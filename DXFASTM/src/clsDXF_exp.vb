@@ -640,12 +640,12 @@ Public Class clsDXF_exp
                         End If
                         i3 = i2 + 1
                         Dim p1, p2, p3 As PointF
-                        p1.X = CSng(nodes.attributi_nodi(i1).p.x)
-                        p1.Y = CSng(nodes.attributi_nodi(i1).p.y)
-                        p2.X = CSng(nodes.attributi_nodi(i2).p.x)
-                        p2.Y = CSng(nodes.attributi_nodi(i2).p.y)
-                        p3.X = CSng(nodes.attributi_nodi(i3).p.x)
-                        p3.Y = CSng(nodes.attributi_nodi(i3).p.y)
+                        p1.X = nodes.attributi_nodi(i1).p.x
+                        p1.Y = nodes.attributi_nodi(i1).p.y
+                        p2.X = nodes.attributi_nodi(i2).p.x
+                        p2.Y = nodes.attributi_nodi(i2).p.y
+                        p3.X = nodes.attributi_nodi(i3).p.x
+                        p3.Y = nodes.attributi_nodi(i3).p.y
                         ' RAD2DEG is 180/π and turns radians into degrees, so π/2 becomes 90.
                         Dim bisectorAngle As Single = CSng((GetAngleBisector(p1, p2, p3, isClockwise) + notch.angolo) * RAD2DEG)
                         m_streamWriter.WriteLine(" 50")

@@ -569,11 +569,9 @@ Public Class clsPZO
         ' costruisce l'intero array di linee.
         '
         Dim baseMsg As String, curridx As Int32, lines() As PZO_Line
-        Dim pox As Single, poy As Single, i As Int32, n As Int32
+        Dim i As Int32, n As Int32
 
         Dim N_Cur As PZO_Nodes, Inner As clsInnerShape
-
-        Dim p2x As Single, p2y As Single
 
         baseMsg = GetLocalizedResourceString("msg0042") & m_pieceName & vbNewLine
 
@@ -604,12 +602,8 @@ Public Class clsPZO
                         .n2 = -1
                         .p1.x = m_Nodes.attributi_nodi(n).p.x
                         .p1.y = m_Nodes.attributi_nodi(n).p.y
-                        pox = m_Nodes.attributi_nodi(n).p.x
-                        poy = m_Nodes.attributi_nodi(n).p.y
-                        pox = pox + (10 * CSng(Math.Cos(m_Nodes.attributi_nodi(n).rotaz)))
-                        poy = poy + (10 * CSng(Math.Sin(m_Nodes.attributi_nodi(n).rotaz)))
-                        .p2.x = pox
-                        .p2.y = poy
+                        .p2.x = .p1.x + (10 * CSng(Math.Cos(m_Nodes.attributi_nodi(n).rotaz)))
+                        .p2.y = .p1.y + (10 * CSng(Math.Sin(m_Nodes.attributi_nodi(n).rotaz)))
                     End With
 
                 End If
@@ -632,12 +626,8 @@ Public Class clsPZO
                         .n2 = -2
                         .p1.x = m_Markers.attributi_punti(i).p.x
                         .p1.y = m_Markers.attributi_punti(i).p.y
-                        p2x = m_Markers.attributi_punti(i).p.x
-                        p2y = m_Markers.attributi_punti(i).p.y
-                        p2x = p2x + (10 * CSng(Math.Cos(m_Markers.attributi_punti(i).rotaz)))
-                        p2y = p2y + (10 * CSng(Math.Sin(m_Markers.attributi_punti(i).rotaz)))
-                        .p2.x = p2x
-                        .p2.y = p2y
+                        .p2.x = .p1.x + (10 * CSng(Math.Cos(m_Markers.attributi_punti(i).rotaz)))
+                        .p2.y = .p1.y + (10 * CSng(Math.Sin(m_Markers.attributi_punti(i).rotaz)))
                     End With
 
                 End If
@@ -666,12 +656,8 @@ Public Class clsPZO
                             .n2 = i
                             .p1.x = N_Cur.attributi_nodi(n).p.x
                             .p1.y = N_Cur.attributi_nodi(n).p.y
-                            p2x = N_Cur.attributi_nodi(n).p.x
-                            p2y = N_Cur.attributi_nodi(n).p.y
-                            p2x = p2x + (10 * CSng(Math.Cos(N_Cur.attributi_nodi(n).rotaz)))
-                            p2y = p2y + (10 * CSng(Math.Sin(N_Cur.attributi_nodi(n).rotaz)))
-                            .p2.x = p2x
-                            .p2.y = p2y
+                            .p2.x = .p1.x + (10 * CSng(Math.Cos(N_Cur.attributi_nodi(n).rotaz)))
+                            .p2.y = .p1.y + (10 * CSng(Math.Sin(N_Cur.attributi_nodi(n).rotaz)))
                         End With
 
                     End If

@@ -116,7 +116,7 @@ Public Class clsRUL_exp
         Dim rec() As Drawing.PointF
         Try
             n = "RULE: " & TYPE
-            l = Me.m_ruleIndex + 1.ToString
+            l = (Me.m_ruleIndex + 1).ToString
             n &= " " & l
             WriteLine(n)
 

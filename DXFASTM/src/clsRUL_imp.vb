@@ -374,8 +374,8 @@ Public Class clsRUL_imp
                     prevY = CSng(rule(1).Replace(".", g_NumberDecimalSeparator))
                 Next
                 ' The largest size has no next size, so its step is zero.
-                retVal(retVal.GetUpperBound(0)).X = CSng(0)
-                retVal(retVal.GetUpperBound(0)).Y = CSng(0)
+                retVal(retVal.GetUpperBound(0)).X = 0
+                retVal(retVal.GetUpperBound(0)).Y = 0
                 prevX = 0
                 prevY = 0
                 ' Below the base the walk runs downward and the sign is flipped, so each slot

@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports System.Runtime.CompilerServices
 
 Public Class clsRuleTable
     Inherits clsRuleTableBase
@@ -9,7 +8,6 @@ Public Class clsRuleTable
         MyBase.New(buff)
         vettori_sviluppo = BuildGradeRuleVectorStructureFromBuffer(buff)
     End Sub
-    <MethodImpl(MethodImplOptions.NoInlining Or MethodImplOptions.NoOptimization)>
     Private Function BuildGradeRuleVectorStructureFromBuffer(buff As Byte()) As PZO_VettoriSviluppo
         Dim pb_vs As PZO_VettoriSviluppo
         Dim str_err As String = GetLocalizedResourceString("msg0043") & vbNewLine

@@ -1,5 +1,3 @@
-Imports System.Runtime.CompilerServices
-
 Public Class clsRuleTableBase
     Private m_RuleTable As PZO_RuleTable
     Private m_Sizes As clsSizes

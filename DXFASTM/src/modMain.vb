@@ -24,7 +24,6 @@ Module modMain
     <STAThread()> _
     Public Sub main()
         Dim args As String() = System.Environment.GetCommandLineArgs()
-        Dim allArgs As String = System.Environment.CommandLine
 
         Dim frmx As frmMain = Nothing
 
@@ -78,9 +77,8 @@ Module modMain
     ''' that order. A piece's markers and annotation text go only into its base size block.
     ''' </summary>
     Private Sub Export(ByRef prgBar As ProgressBar)
-        Dim wSizeIndex, wPieceIndex As Int16
+        Dim wPieceIndex As Int16
         Dim wSizeList() As String = Nothing
-        wSizeIndex = Nothing
         Dim pStreamDXF As StreamWriter = Nothing
         Dim modelSpace As Boolean
         Dim paperSpace As Boolean
@@ -197,8 +195,6 @@ Module modMain
                     End If
 
                 Next
-
-                wSizeIndex = wSizeIndex + 1
             Next
 
             ' End block definitions, write empty Entities section

@@ -185,7 +185,7 @@ Module modStorage
             ReDim buffer(Marshal.SizeOf(statstg2) - 1)
             Marshal.Copy(pstatstg2, buffer, 0, Marshal.SizeOf(statstg2))
 
-            statstg2 = CType(BuildStructureFromBufferPointer(buffer, statstg2.GetType()), DocFileTypeLib.STATSTG)
+            statstg2 = BuildStructureFromBufferPointer(buffer, statstg2.GetType())
 
             Marshal.FreeHGlobal(pstatstg2)
 
@@ -387,10 +387,10 @@ Module modStorage
                     ReDim buff(7)
 
                     'calcolo e assegno la dimensione occupata dai taglieri
-                    dim_gruppo_taglie = CType(struct.taglie.numero_taglie, Integer)
+                    dim_gruppo_taglie = struct.taglie.numero_taglie
 
                     'assegno l'indice base del gruppo taglie
-                    i = CType(struct.indice_base, Integer)
+                    i = struct.indice_base
 
                     'converto l'intero in un array di byte
                     tmp = BitConverter.GetBytes(i)

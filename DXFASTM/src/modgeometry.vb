@@ -115,8 +115,7 @@ Module modGeometry
         Dim BCx As Single = pC.X - pB.X
         Dim BCy As Single = pC.Y - pB.Y
         ' Calculate the Z coordinate of the cross product a % b.
-        Dim p As Single = (BAx * BCy - BAy * BCx)
-        CrossProductLength = p
+        CrossProductLength = (BAx * BCy - BAy * BCx)
     End Function
     Private Function DotProduct(pA As PointF, pB As PointF, pC As PointF) As Single
         ' Get the vectors' coordinates.
@@ -125,8 +124,7 @@ Module modGeometry
         Dim BCx As Single = pC.X - pB.X
         Dim BCy As Single = pC.Y - pB.Y
         ' Calculate the dot product of the two vectors.
-        Dim p As Single = (BAx * BCx + BAy * BCy)
-        DotProduct = p
+        DotProduct = (BAx * BCx + BAy * BCy)
     End Function
     ''' <summary>
     ''' Signed angle at pB from BA to BC.
@@ -135,7 +133,6 @@ Module modGeometry
         Dim cross, dot As Single
         dot = DotProduct(pA, pB, pC)
         cross = CrossProductLength(pA, pB, pC)
-        Dim angle = ATan2(cross, dot)
-        GetAngle = angle
+        GetAngle = ATan2(cross, dot)
     End Function
 End Module

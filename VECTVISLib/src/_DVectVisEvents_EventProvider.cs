@@ -25,10 +25,8 @@ using System.Runtime.InteropServices.ComTypes;
         /// </summary>
         private void Init()
         {
-            IConnectionPoint connectionPoint = null;
-            Guid ifaceId = new Guid(new byte[] { 0x5b, 0x1c, 3, 0xe7, 0x44, 0x88, 0xfd, 0x4d, 0x99, 0xe9, 0xd8, 0x31, 0xad, 0x52, 0x31, 0x8b });
-            this.m_ConnectionPointContainer.FindConnectionPoint(ref ifaceId, out connectionPoint);
-            this.m_ConnectionPoint = (IConnectionPoint)connectionPoint;
+            Guid ifaceId = typeof(_DVectVisEvents).GUID;
+            this.m_ConnectionPointContainer.FindConnectionPoint(ref ifaceId, out this.m_ConnectionPoint);
             this.m_aEventSinkHelpers = new ArrayList();
         }
         /// <summary>
@@ -48,11 +46,9 @@ using System.Runtime.InteropServices.ComTypes;
                     this.Init();
                 }
                 _DVectVisEvents_SinkHelper sinkHelper = new _DVectVisEvents_SinkHelper();
-                int pdwCookie = 0;
                 // The cookie must be kept because Unadvise needs it on removal. If Advise throws,
                 // the helper never reaches the list.
-                this.m_ConnectionPoint.Advise(sinkHelper, out pdwCookie);
-                sinkHelper.m_dwCookie = pdwCookie;
+                this.m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_PuntoDelegate = handler;
                 this.m_aEventSinkHelpers.Add(sinkHelper);
             }
@@ -129,9 +125,7 @@ using System.Runtime.InteropServices.ComTypes;
                     this.Init();
                 }
                 _DVectVisEvents_SinkHelper sinkHelper = new _DVectVisEvents_SinkHelper();
-                int pdwCookie = 0;
-                this.m_ConnectionPoint.Advise(sinkHelper, out pdwCookie);
-                sinkHelper.m_dwCookie = pdwCookie;
+                this.m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_DimensioniDelegate = handler;
                 this.m_aEventSinkHelpers.Add(sinkHelper);
             }
@@ -200,9 +194,7 @@ using System.Runtime.InteropServices.ComTypes;
                     this.Init();
                 }
                 _DVectVisEvents_SinkHelper sinkHelper = new _DVectVisEvents_SinkHelper();
-                int pdwCookie = 0;
-                this.m_ConnectionPoint.Advise(sinkHelper, out pdwCookie);
-                sinkHelper.m_dwCookie = pdwCookie;
+                this.m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_nomeFileDelegate = handler;
                 this.m_aEventSinkHelpers.Add(sinkHelper);
             }
