@@ -793,9 +793,9 @@ Partial Public Class clsBlock
                         .B = nodes(i).Width
                         .distanza = 0
                         .regola = 0
-                        ' A DXF angle above SINGLE_NOT_ASSIGNED is written as 0. Otherwise the angle in
-                        ' degrees is converted to radians and taken relative to the boundary
-                        ' bisector, e.g. 90 degrees gives 1.5708 minus angBoundary.
+                        ' A DXF angle above SINGLE_NOT_ASSIGNED is written as 0. Otherwise the
+                        ' angle in degrees is converted to radians and taken relative to the
+                        ' boundary bisector, e.g. 90 degrees gives 1.5708 minus angBoundary.
                         .angolo = IIf(nodes(i).Angle > SINGLE_NOT_ASSIGNED, 0, nodes(i).Angle * DEG2RAD - angBoundary) 'In DXF gradi
                     End With
 
